@@ -813,10 +813,10 @@ Module ModItemReceipts
                                     End If
                                 End If
 
-                                Dim CurProg As Integer = percentComplete
                                 ' With a single receipt recCount is 0, so no per-record progress
                                 ' is reported.
                                 If (recCount > 0) Then
+                                    Dim CurProg As Integer = percentComplete
                                     worker.ReportProgress(CurProg, userState)
                                 End If
 

@@ -702,7 +702,7 @@ Module ModOtherChecks
                             row("Amount") = Amount
                             row("Memo") = Memo
                             row("PayeeAddress_L1") = PayeeAddr_L1
-                            row("PayeeAddress_L3") = PayeeAddr_L2
+                            row("PayeeAddress_L2") = PayeeAddr_L2
                             row("PayeeAddress_L3") = PayeeAddr_L3
                             row("PayeeAddress_City") = PayeeAddr_City
                             row("PayeeAddress_State") = PayeeAddr_State

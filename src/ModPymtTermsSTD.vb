@@ -317,7 +317,7 @@ Module ModPymtTermsSTD
 
             'Set values for response code * type
             respType = response.Type
-            If respType.GetValue = ENResponseType.rtORTermsRetList Then
+            If respType.GetValue = ENResponseType.rtTermsQueryRs Then
                 termsRet = response.Detail 'Assign items in response as links to ListIDs
                 rCount = termsRet.Count - 1
 

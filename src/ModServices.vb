@@ -346,7 +346,7 @@ Module ModServices
             ' Get the actual response object for the current request exposed as a property of the response
             ' message.
             respType = rawMsg.Type
-            If respType.GetValue = ENResponseType.rtItemServiceRetList Then
+            If respType.GetValue = ENResponseType.rtItemServiceQueryRs Then
                 rs = rawMsg.Detail      'watch how many details polymorphically come back in this object
                 ' RecCount holds the last index, not the count: 5 items give 4, and an empty list
                 ' gives -1.

@@ -295,7 +295,7 @@ Module ModToDoList
         ' and writes no rows, with no message.
         If response.StatusCode = 0 Then
             responseType = response.Type
-            If responseType.GetValue = ENResponseType.rtToDoRetList Then
+            If responseType.GetValue = ENResponseType.rtToDoQueryRs Then
                 ToDoRetList = response.Detail
                 ' cnt is the last index, not the count. Zero records gives -1.
                 cnt = ToDoRetList.Count - 1

@@ -1,0 +1,145 @@
+Imports System.Reflection
+Imports System.Runtime.ExceptionServices
+Imports System.Threading
+
+''' <summary>
+''' Drives the program's own windows as a user would. Each test body runs on a new STA thread that
+''' plays the program's UI thread (the windows' default instances belong to it), messages are
+''' pumped with DoEvents, and message boxes (forms in OpenForms under Mono) are read and closed.
+''' </summary>
+Public Module Harness
+
+    Public ReadOnly ProgramFolder As String = AppDomain.CurrentDomain.BaseDirectory
+    Public ReadOnly DataFile As String = Path.Combine(ProgramFolder, "IxbeBexDATA.sdf")
+
+    ''' <summary>
+    ''' A fresh data file beside the program, the settings at their defaults, and the sample
+    ''' company file open in the QuickBooks stand-in.
+    ''' </summary>
+    Public Sub FreshState()
+        File.Copy(Path.Combine(ProgramFolder, "IxbeBexDATA.pristine"), DataFile, True)
+        TelvoTra.My.MySettings.Default.Reset()
+        Environment.SetEnvironmentVariable("QBFC_COMPANY_FILE", Path.Combine(ProgramFolder, "Company.xml"))
+    End Sub
+
+    ''' <summary>
+    ''' Runs body on its own UI thread from a fresh state, then closes every window it left open.
+    ''' </summary>
+    Public Sub OnUi(body As Action)
+        FreshState()
+        Dim failure As ExceptionDispatchInfo = Nothing
+        Dim ui As New Thread(Sub()
+                                 Try
+                                     body()
+                                 Catch ex As Exception
+                                     failure = ExceptionDispatchInfo.Capture(ex)
+                                 Finally
+                                     For Each frm As Form In Application.OpenForms.Cast(Of Form).ToList()
+                                         frm.Dispose()
+                                     Next
+                                 End Try
+                             End Sub)
+        ui.SetApartmentState(ApartmentState.STA)
+        ui.Start()
+        ui.Join()
+        If failure IsNot Nothing Then failure.Throw()
+    End Sub
+
+    ''' <summary>
+    ''' Pumps messages until the condition holds; False when it never does within the time.
+    ''' </summary>
+    Public Function WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 60) As Boolean
+        Dim deadline As Date = Date.Now.AddSeconds(seconds)
+        Do
+            Application.DoEvents()
+            If condition() Then Return True
+            Thread.Sleep(10)
+        Loop While Date.Now < deadline
+        Return False
+    End Function
+
+    Public Function OpenForm(name As String) As Form
+        Return Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Name = name AndAlso f.Visible)
+    End Function
+
+    ''' <summary>
+    ''' Runs body while a timer answers every message box with its default button; returns the
+    ''' messages shown, each as "caption: text".
+    ''' </summary>
+    Public Function Answering(body As Action) As List(Of String)
+        Dim shown As New List(Of String)
+        Dim textField As FieldInfo = GetType(MessageBox).GetNestedType("MessageBoxForm", BindingFlags.NonPublic).GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Dim timer As New System.Windows.Forms.Timer With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   For Each frm As Form In Application.OpenForms.Cast(Of Form).ToList()
+                                       If frm.GetType().Name = "MessageBoxForm" AndAlso frm.Visible Then
+                                           shown.Add(frm.Text & ": " & CStr(textField.GetValue(frm)))
+                                           frm.Close()
+                                       End If
+                                   Next
+                               End Sub
+        timer.Start()
+        Try
+            body()
+            WaitFor(Function() False, 1)
+        Finally
+            timer.Stop()
+            timer.Dispose()
+        End Try
+        Return shown
+    End Function
+
+End Module
+
+''' <summary>
+''' The program as a user runs it: its start (My.Application, main form Reg_EULA) on the test's UI
+''' thread, with steps played once its first window is up, and queries on its data file.
+''' </summary>
+Public Module Program
+
+    ''' <summary>
+    ''' Runs the program's start; steps run inside its message loop, and Run returns once the last
+    ''' window has closed. Returns False when the program did not end within the time.
+    ''' </summary>
+    Public Function RunProgram(steps As Action, Optional seconds As Integer = 60) As Boolean
+        Dim failure As ExceptionDispatchInfo = Nothing
+        Dim ended As Boolean = False
+        Dim starter As New System.Windows.Forms.Timer With {.Interval = 100}
+        AddHandler starter.Tick, Sub()
+                                     starter.Stop()
+                                     Try
+                                         steps()
+                                     Catch ex As Exception
+                                         failure = ExceptionDispatchInfo.Capture(ex)
+                                         For Each frm As Form In Application.OpenForms.Cast(Of Form).ToList()
+                                             frm.Close()
+                                         Next
+                                     End Try
+                                 End Sub
+        starter.Start()
+        Dim watchdog As New Thread(Sub()
+                                       Thread.Sleep(seconds * 1000)
+                                       If Not ended Then Application.Exit()
+                                   End Sub) With {.IsBackground = True}
+        watchdog.Start()
+        Dim app As New TelvoTra.My.MyApplication()
+        app.Run(New String() {})
+        ended = True
+        starter.Dispose()
+        If failure IsNot Nothing Then failure.Throw()
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' One value from the program's data file, read through its own data access.
+    ''' </summary>
+    Public Function Scalar(sql As String) As Object
+        Using conn As New System.Data.SqlServerCe.SqlCeConnection("DataSource = |DataDirectory|\IxbeBexDATA.sdf; password = x")
+            conn.Open()
+            Using cmd As New System.Data.SqlServerCe.SqlCeCommand(sql, conn)
+                Return cmd.ExecuteScalar()
+            End Using
+        End Using
+    End Function
+
+End Module

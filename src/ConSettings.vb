@@ -11,7 +11,7 @@ Public Class ConSettings
         ' OpenForms still counts this form while it closes, so a count of one or less means no
         ' other window is left. The application then exits instead of running with no visible
         ' form.
-        If Application.OpenForms.Count <= 1 Then
+        If Application.OpenForms.Count <= 1 AndAlso e.CloseReason <> CloseReason.ApplicationExitCall Then
             Application.Exit()
         End If
 

@@ -9,6 +9,8 @@ Public Class RecView1
     Dim isSearching As Boolean = False
 
     Dim domains As New DataSet
+    ' The table shown; RecView2 shows LineItemResults.
+    Friend TableName As String = "ExportResults"
 
     Private Sub RecView1_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         Try
@@ -18,8 +20,9 @@ Public Class RecView1
 
         Finally
             ' OpenForms still contains this form during FormClosing, so a count of 1 means it is
-            ' the last one open and the application ends with it.
-            If Application.OpenForms.Count <= 1 Then
+            ' the last one open and the application ends with it. Under Mono, Exit raises FormClosing
+            ' again with ApplicationExitCall, which must not call Exit once more.
+            If Application.OpenForms.Count <= 1 AndAlso e.CloseReason <> CloseReason.ApplicationExitCall Then
                 Application.Exit()
             End If
         End Try
@@ -30,7 +33,7 @@ Public Class RecView1
 
         'Fills Records
         domains.Tables.Add("temp")
-        Dim Names As String = "SELECT * From ExportResults"
+        Dim Names As String = "SELECT * From " & TableName
         Using cmd As New SqlCeDataAdapter(Names, Start.ui_conn)
             cmd.Fill(domains, "temp")
         End Using
@@ -63,7 +66,7 @@ Public Class RecView1
             DataGridView1.DataSource = Nothing
             domains.Tables("temp").Rows.Clear()
 
-            Dim AllQuery As String = "SELECT * From ExportResults"
+            Dim AllQuery As String = "SELECT * From " & TableName
             Using cmd As New SqlCeDataAdapter(AllQuery, Start.ui_conn)
                 cmd.Fill(domains, "temp")
             End Using
@@ -80,7 +83,7 @@ Public Class RecView1
         Dim Names As New SqlCeCommand()
         Names.Connection = Start.ui_conn
         ' Column names are read from the schema so that every column except RowID is searched.
-        Dim SelectQuery2 As String = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'ExportResults'"
+        Dim SelectQuery2 As String = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = '" & TableName & "'"
         Names.CommandText = SelectQuery2
         Dim rdr2 As SqlCeDataReader
         rdr2 = Names.ExecuteReader()
@@ -101,7 +104,7 @@ Public Class RecView1
         SelectQuery = SelectQuery.TrimEnd("R")
         SelectQuery = SelectQuery.TrimEnd("O")
 
-        checkColumns = "SELECT * From ExportResults Where (" & SelectQuery & ")"
+        checkColumns = "SELECT * From " & TableName & " Where (" & SelectQuery & ")"
         Using cmd As New SqlCeDataAdapter(checkColumns, Start.ui_conn)
             cmd.Fill(domains, "temp")
         End Using

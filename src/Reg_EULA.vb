@@ -15,7 +15,7 @@ Public Class Reg_EULA
         Finally
             ' Exit only when this is the last open form. When Start was shown first, the app keeps
             ' running.
-            If Application.OpenForms.Count <= 1 Then
+            If Application.OpenForms.Count <= 1 AndAlso e.CloseReason <> CloseReason.ApplicationExitCall Then
                 Application.Exit()
             End If
         End Try

@@ -24,7 +24,7 @@ Public Class Start
         Finally
             ' The count includes this form, so the application exits only when no other window is
             ' still open.
-            If Application.OpenForms.Count <= 1 Then
+            If Application.OpenForms.Count <= 1 AndAlso e.CloseReason <> CloseReason.ApplicationExitCall Then
                 Application.Exit()
             End If
         End Try

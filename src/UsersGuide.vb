@@ -16,7 +16,7 @@ Public Class UsersGuide
 
     ' The closing form is still listed in OpenForms while FormClosing runs, so a count of 1 means
     ' only this guide is left.
-    If Application.OpenForms.Count <= 1 Then
+    If Application.OpenForms.Count <= 1 AndAlso e.CloseReason <> CloseReason.ApplicationExitCall Then
       Application.Exit()
     End If
 

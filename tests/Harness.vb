@@ -18,7 +18,15 @@ Public Module Harness
     ''' </summary>
     Public Sub FreshState()
         File.Copy(Path.Combine(ProgramFolder, "IxbeBexDATA.pristine"), DataFile, True)
-        TelvoTra.My.MySettings.Default.Reset()
+        With TelvoTra.My.MySettings.Default
+            .QBConOK = False
+            .QBAppName = "Unspecified"
+            .QBRelease = "Unspecified"
+            .QBImplementation = 0
+            .QBVersionIndex = 5
+            .QBTick = 0
+            .Save()
+        End With
         Environment.SetEnvironmentVariable("QBFC_COMPANY_FILE", Path.Combine(ProgramFolder, "Company.xml"))
     End Sub
 
@@ -29,11 +37,19 @@ Public Module Harness
         FreshState()
         Dim failure As ExceptionDispatchInfo = Nothing
         Dim ui As New Thread(Sub()
+                                 ' A message box nobody answers would hang the test: it is closed after a few
+                                 ' seconds and the test fails with its text.
+                                 Dim unexpected As New List(Of String)
+                                 Dim guard As New System.Windows.Forms.Timer With {.Interval = 5000}
+                                 AddHandler guard.Tick, Sub() unexpected.AddRange(CloseMessages())
+                                 guard.Start()
                                  Try
                                      body()
+                                     If unexpected.Count > 0 Then Throw New Exception("Unexpected message: " & String.Join(" | ", unexpected))
                                  Catch ex As Exception
                                      failure = ExceptionDispatchInfo.Capture(ex)
                                  Finally
+                                     guard.Dispose()
                                      For Each frm As Form In Application.OpenForms.Cast(Of Form).ToList()
                                          frm.Dispose()
                                      Next
@@ -63,21 +79,28 @@ Public Module Harness
     End Function
 
     ''' <summary>
+    ''' Closes the message boxes open now; returns each as "caption: text".
+    ''' </summary>
+    Private Function CloseMessages() As List(Of String)
+        Dim textField As FieldInfo = GetType(MessageBox).GetNestedType("MessageBoxForm", BindingFlags.NonPublic).GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Dim closed As New List(Of String)
+        For Each frm As Form In Application.OpenForms.Cast(Of Form).ToList()
+            If frm.GetType().Name = "MessageBoxForm" AndAlso frm.Visible Then
+                closed.Add(frm.Text & ": " & CStr(textField.GetValue(frm)))
+                frm.Close()
+            End If
+        Next
+        Return closed
+    End Function
+
+    ''' <summary>
     ''' Runs body while a timer answers every message box with its default button; returns the
     ''' messages shown, each as "caption: text".
     ''' </summary>
     Public Function Answering(body As Action) As List(Of String)
         Dim shown As New List(Of String)
-        Dim textField As FieldInfo = GetType(MessageBox).GetNestedType("MessageBoxForm", BindingFlags.NonPublic).GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
         Dim timer As New System.Windows.Forms.Timer With {.Interval = 50}
-        AddHandler timer.Tick, Sub()
-                                   For Each frm As Form In Application.OpenForms.Cast(Of Form).ToList()
-                                       If frm.GetType().Name = "MessageBoxForm" AndAlso frm.Visible Then
-                                           shown.Add(frm.Text & ": " & CStr(textField.GetValue(frm)))
-                                           frm.Close()
-                                       End If
-                                   Next
-                               End Sub
+        AddHandler timer.Tick, Sub() shown.AddRange(CloseMessages())
         timer.Start()
         Try
             body()
@@ -136,9 +159,8 @@ Public Module Program
     Public Function Scalar(sql As String) As Object
         Using conn As New System.Data.SqlServerCe.SqlCeConnection("DataSource = |DataDirectory|\IxbeBexDATA.sdf; password = x")
             conn.Open()
-            Using cmd As New System.Data.SqlServerCe.SqlCeCommand(sql, conn)
-                Return cmd.ExecuteScalar()
-            End Using
+            Dim cmd As New System.Data.SqlServerCe.SqlCeCommand With {.Connection = conn, .CommandText = sql}
+            Return cmd.ExecuteScalar()
         End Using
     End Function
 

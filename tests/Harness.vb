@@ -31,35 +31,53 @@ Public Module Harness
     End Sub
 
     ''' <summary>
-    ''' Runs body on its own UI thread from a fresh state, then closes every window it left open.
+    ''' Runs body on the UI thread from a fresh state, then closes every window it left open.
     ''' </summary>
     Public Sub OnUi(body As Action)
         FreshState()
         Dim failure As ExceptionDispatchInfo = Nothing
-        Dim ui As New Thread(Sub()
-                                 ' A message box nobody answers would hang the test: it is closed after a few
-                                 ' seconds and the test fails with its text.
-                                 Dim unexpected As New List(Of String)
-                                 Dim guard As New System.Windows.Forms.Timer With {.Interval = 5000}
-                                 AddHandler guard.Tick, Sub() unexpected.AddRange(CloseMessages())
-                                 guard.Start()
-                                 Try
-                                     body()
-                                     If unexpected.Count > 0 Then Throw New Exception("Unexpected message: " & String.Join(" | ", unexpected))
-                                 Catch ex As Exception
-                                     failure = ExceptionDispatchInfo.Capture(ex)
-                                 Finally
-                                     guard.Dispose()
-                                     For Each frm As Form In Application.OpenForms.Cast(Of Form).ToList()
-                                         frm.Dispose()
-                                     Next
-                                 End Try
-                             End Sub)
-        ui.SetApartmentState(ApartmentState.STA)
-        ui.Start()
-        ui.Join()
+        Dim done As New ManualResetEventSlim()
+        Work.Add(Sub()
+                     ' A message box nobody answers would hang the test: it is closed after a few
+                     ' seconds and the test fails with its text.
+                     Dim unexpected As New List(Of String)
+                     Dim guard As New System.Windows.Forms.Timer With {.Interval = 5000}
+                     AddHandler guard.Tick, Sub() unexpected.AddRange(CloseMessages())
+                     guard.Start()
+                     Try
+                         body()
+                         If unexpected.Count > 0 Then Throw New Exception("Unexpected message: " & String.Join(" | ", unexpected))
+                     Catch ex As Exception
+                         failure = ExceptionDispatchInfo.Capture(ex)
+                     Finally
+                         guard.Dispose()
+                         For Each frm As Form In Application.OpenForms.Cast(Of Form).ToList()
+                             frm.Dispose()
+                         Next
+                         done.Set()
+                     End Try
+                 End Sub)
+        done.Wait()
         If failure IsNot Nothing Then failure.Throw()
     End Sub
+
+    ''' <summary>
+    ''' The one UI thread of the whole run: under Mono a BackgroundWorker reports its end only to
+    ''' the first UI thread of a process, as the program's own single UI thread expects.
+    ''' </summary>
+    Private ReadOnly Work As Concurrent.BlockingCollection(Of Action) = StartUiThread()
+
+    Private Function StartUiThread() As Concurrent.BlockingCollection(Of Action)
+        Dim queue As New Concurrent.BlockingCollection(Of Action)
+        Dim ui As New Thread(Sub()
+                                 For Each item As Action In queue.GetConsumingEnumerable()
+                                     item()
+                                 Next
+                             End Sub) With {.IsBackground = True}
+        ui.SetApartmentState(ApartmentState.STA)
+        ui.Start()
+        Return queue
+    End Function
 
     ''' <summary>
     ''' Pumps messages until the condition holds; False when it never does within the time.

@@ -92,6 +92,14 @@ Public Module Harness
         Return False
     End Function
 
+    ''' <summary>
+    ''' A click on a link label, as its LinkClicked event gives it.
+    ''' </summary>
+    Public Sub ClickLink(link As LinkLabel)
+        Dim raise = GetType(LinkLabel).GetMethod("OnLinkClicked", BindingFlags.NonPublic Or BindingFlags.Instance)
+        raise.Invoke(link, New Object() {New LinkLabelLinkClickedEventArgs(link.Links(0))})
+    End Sub
+
     Public Function OpenForm(name As String) As Form
         Return Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Name = name AndAlso f.Visible)
     End Function

@@ -37,12 +37,4 @@ Public Class UsersGuideTests
              End Sub)
     End Sub
 
-    ''' <summary>
-    ''' A click on a link label, as its LinkClicked event gives it.
-    ''' </summary>
-    Private Sub ClickLink(link As LinkLabel)
-        Dim raise = GetType(LinkLabel).GetMethod("OnLinkClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-        raise.Invoke(link, New Object() {New LinkLabelLinkClickedEventArgs(link.Links(0))})
-    End Sub
-
 End Class

@@ -451,6 +451,7 @@ Module Mod1
                         Start.BTN_Cancel.Enabled = False
                         Start.BTN_Export.Enabled = True
                         Start.TabControl1.Enabled = True
+                        Start.isSyncUnderway = False
                         Exit Sub
                     ElseIf My.Settings.QBVersionIndex = 1 Then
                         MessageBox.Show("The All Transaction Summary query require QuickBooks 2005 or later. Please select another table and try again.", "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -460,6 +461,7 @@ Module Mod1
                         Start.BTN_Cancel.Enabled = False
                         Start.BTN_Export.Enabled = True
                         Start.TabControl1.Enabled = True
+                        Start.isSyncUnderway = False
                         Exit Sub
                     Else
                         Mod_AllTranx.InitializeBW()
@@ -491,6 +493,7 @@ Module Mod1
                         Start.BTN_Cancel.Enabled = False
                         Start.BTN_Export.Enabled = True
                         Start.TabControl1.Enabled = True
+                        Start.isSyncUnderway = False
                         Exit Sub
                     Else
                         ModItemReceipts.InitializeBW()
@@ -512,6 +515,7 @@ Module Mod1
                         Start.BTN_Cancel.Enabled = False
                         Start.BTN_Export.Enabled = True
                         Start.TabControl1.Enabled = True
+                        Start.isSyncUnderway = False
                         Exit Sub
                     Else
                         ModSalesOrders.InitializeBW()
@@ -569,6 +573,7 @@ Module Mod1
                         Start.BTN_Cancel.Enabled = False
                         Start.BTN_Export.Enabled = True
                         Start.TabControl1.Enabled = True
+                        Start.isSyncUnderway = False
                         Exit Sub
                     Else
                         ModFixedAssets.InitializeBW()

@@ -48,6 +48,7 @@ Public Module Harness
                          body()
                          If unexpected.Count > 0 Then Throw New Exception("Unexpected message: " & String.Join(" | ", unexpected))
                      Catch ex As Exception
+                         If unexpected.Count > 0 AndAlso Not ex.Message.StartsWith("Unexpected message") Then ex = New Exception("Unexpected message: " & String.Join(" | ", unexpected), ex)
                          failure = ExceptionDispatchInfo.Capture(ex)
                      Finally
                          guard.Dispose()
@@ -177,6 +178,23 @@ Public Module Program
         starter.Dispose()
         If failure IsNot Nothing Then failure.Throw()
         Return True
+    End Function
+
+    ''' <summary>
+    ''' Start shown with the settings a passed connection test leaves.
+    ''' </summary>
+    Public Function ConnectedStart() As TelvoTra.Start
+        With TelvoTra.My.MySettings.Default
+            .QBConOK = True
+            .QBAppName = "Test link"
+            .QBRelease = "US"
+            .QBImplementation = 7
+            .QBVersionIndex = 5
+        End With
+        Dim start = TelvoTra.My.MyProject.Forms.Start
+        start.Show()
+        Assert.True(WaitFor(Function() start.Visible))
+        Return start
     End Function
 
     ''' <summary>

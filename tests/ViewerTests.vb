@@ -5,23 +5,6 @@
 Public Class ViewerTests
 
     ''' <summary>
-    ''' Start as a passed connection test leaves it.
-    ''' </summary>
-    Private Function ShowStart() As TelvoTra.Start
-        With TelvoTra.My.MySettings.Default
-            .QBConOK = True
-            .QBAppName = "Test link"
-            .QBRelease = "US"
-            .QBImplementation = 7
-            .QBVersionIndex = 5
-        End With
-        Dim start = TelvoTra.My.MyProject.Forms.Start
-        start.Show()
-        Assert.True(WaitFor(Function() start.Visible))
-        Return start
-    End Function
-
-    ''' <summary>
     ''' Exports a table over the sample's date span and waits for the export to end with RecView1
     ''' open.
     ''' </summary>
@@ -64,7 +47,7 @@ Public Class ViewerTests
     <Fact>
     Public Sub RecView1ListsAndFiltersExportResultsAndSavesThemForExcel()
         OnUi(Sub()
-                 Dim start = ShowStart()
+                 Dim start = ConnectedStart()
                  Export(start, "Classes")
                  Dim view = TelvoTra.My.MyProject.Forms.RecView1
                  CheckGridAndFilter(view, "ExportResults", "Class B")
@@ -99,7 +82,7 @@ Public Class ViewerTests
     <Fact>
     Public Sub AnExportWithLineItemsOpensRecView2OnLineItemResults()
         OnUi(Sub()
-                 Dim start = ShowStart()
+                 Dim start = ConnectedStart()
                  Export(start, "Invoices", True)
                  Assert.True(WaitFor(Function() OpenForm("RecView2") IsNot Nothing))
                  Dim lines = TelvoTra.My.MyProject.Forms.RecView2
@@ -111,7 +94,7 @@ Public Class ViewerTests
     <Fact>
     Public Sub EveryThirdExportShowsTheNextSlideAndTheCountStartsAgainAfter27()
         OnUi(Sub()
-                 Dim start = ShowStart()
+                 Dim start = ConnectedStart()
                  Dim slides As New List(Of Integer)
                  ' The slide opens when the export starts and Start closes it when the export ends.
                  Dim exportAndWatch = Sub()
@@ -141,7 +124,7 @@ Public Class ViewerTests
     <Fact>
     Public Sub HelpOpensAboutAndOtherTools()
         OnUi(Sub()
-                 Dim start = ShowStart()
+                 Dim start = ConnectedStart()
                  start.FSM_About.PerformClick()
                  Dim about = TelvoTra.My.MyProject.Forms.About
                  Assert.True(WaitFor(Function() about.Visible))

@@ -117,7 +117,7 @@ Public Class ExportTests
     ''' A table of the program's data file, read through its own data access.
     ''' </summary>
     Private Function Read(sql As String) As DataTable
-        Using conn As New System.Data.SqlServerCe.SqlCeConnection("DataSource = |DataDirectory|\IxbeBexDATA.sdf; password = x")
+        Using conn = DataConnection()
             conn.Open()
             Dim data As New DataSet
             Dim adapter As New System.Data.SqlServerCe.SqlCeDataAdapter(sql, conn)
@@ -301,7 +301,7 @@ Public Class ExportTests
         OnUi(Sub()
                  Dim start = ConnectedStart()
                  Choose(start, "Classes")
-                 Dim lock As New System.Data.SqlServerCe.SqlCeConnection("DataSource = |DataDirectory|\IxbeBexDATA.sdf; password = x")
+                 Dim lock = DataConnection()
                  Dim locked As Boolean = False
                  AddHandler start.BTN_Cancel.EnabledChanged, Sub()
                                                                  If locked OrElse Not start.BTN_Cancel.Enabled Then Exit Sub

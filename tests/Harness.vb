@@ -3,7 +3,7 @@ Imports System.Runtime.ExceptionServices
 Imports System.Threading
 
 ''' <summary>
-''' Drives the program's own windows as a user would. Each test body runs on a new STA thread that
+''' Drives the program's own windows as a user would. Each test body runs on one STA thread that
 ''' plays the program's UI thread (the windows' default instances belong to it), messages are
 ''' pumped with DoEvents, and message boxes (forms in OpenForms under Mono) are read and closed.
 ''' </summary>
@@ -149,9 +149,9 @@ Public Module Program
 
     ''' <summary>
     ''' Runs the program's start; steps run inside its message loop, and Run returns once the last
-    ''' window has closed. Returns False when the program did not end within the time.
+    ''' window has closed (or the program is made to exit after the time).
     ''' </summary>
-    Public Function RunProgram(steps As Action, Optional seconds As Integer = 60) As Boolean
+    Public Sub RunProgram(steps As Action, Optional seconds As Integer = 60)
         Dim failure As ExceptionDispatchInfo = Nothing
         Dim ended As Boolean = False
         Dim starter As New System.Windows.Forms.Timer With {.Interval = 100}
@@ -177,8 +177,7 @@ Public Module Program
         ended = True
         starter.Dispose()
         If failure IsNot Nothing Then failure.Throw()
-        Return True
-    End Function
+    End Sub
 
     ''' <summary>
     ''' Start shown with the settings a passed connection test leaves.
@@ -191,6 +190,10 @@ Public Module Program
             .QBImplementation = 7
             .QBVersionIndex = 5
         End With
+        Return ShownStart()
+    End Function
+
+    Public Function ShownStart() As TelvoTra.Start
         Dim start = TelvoTra.My.MyProject.Forms.Start
         start.Show()
         Assert.True(WaitFor(Function() start.Visible))
@@ -198,10 +201,17 @@ Public Module Program
     End Function
 
     ''' <summary>
-    ''' One value from the program's data file, read through its own data access.
+    ''' A connection to the program's data file, through its own data access.
+    ''' </summary>
+    Public Function DataConnection() As System.Data.SqlServerCe.SqlCeConnection
+        Return New System.Data.SqlServerCe.SqlCeConnection("DataSource = |DataDirectory|\IxbeBexDATA.sdf; password = x")
+    End Function
+
+    ''' <summary>
+    ''' One value from the program's data file.
     ''' </summary>
     Public Function Scalar(sql As String) As Object
-        Using conn As New System.Data.SqlServerCe.SqlCeConnection("DataSource = |DataDirectory|\IxbeBexDATA.sdf; password = x")
+        Using conn = DataConnection()
             conn.Open()
             Dim cmd As New System.Data.SqlServerCe.SqlCeCommand With {.Connection = conn, .CommandText = sql}
             Return cmd.ExecuteScalar()

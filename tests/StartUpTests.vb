@@ -45,8 +45,7 @@ Public Class StartUpTests
     Public Sub AMissingDataFileGivesTheDatabaseErrorAndCloses()
         OnUi(Sub()
                  File.Delete(DataFile)
-                 Dim shown As List(Of String) = Nothing
-                 shown = Answering(Sub() RunProgram(Sub() WaitFor(Function() False, 2)))
+                 Dim shown = Answering(Sub() RunProgram(Sub() WaitFor(Function() False, 2)))
                  Assert.Contains(shown, Function(m) m.Contains("backend database"))
                  Assert.Empty(Application.OpenForms)
              End Sub)

@@ -3,17 +3,10 @@
 ''' </summary>
 Public Class StartWindowTests
 
-    Private Function ShowStart() As TelvoTra.Start
-        Dim start = TelvoTra.My.MyProject.Forms.Start
-        start.Show()
-        Assert.True(WaitFor(Function() start.Visible))
-        Return start
-    End Function
-
     <Fact>
     Public Sub PickingATableSetsExportAndTheOptionBoxes()
         OnUi(Sub()
-                 Dim start = ShowStart()
+                 Dim start = ShownStart()
                  start.DDL_Target.SelectedItem = "Invoices"
                  Assert.True(start.BTN_Export.Enabled)
                  Assert.True(start.BOX_Dates.Enabled AndAlso start.BOX_Items.Enabled AndAlso start.BOX_Custom.Enabled)
@@ -36,7 +29,7 @@ Public Class StartWindowTests
     <Fact>
     Public Sub FieldChoicesAreSavedOnLeavingTheTabAndExportNeedsOneField()
         OnUi(Sub()
-                 Dim start = ShowStart()
+                 Dim start = ShownStart()
                  start.DDL_Target.SelectedItem = "Classes"
                  start.TabControl1.SelectedIndex = 1
                  Dim rows = start.GRD_Fields.Rows.Cast(Of DataGridViewRow).ToList()

@@ -583,9 +583,6 @@ Module ModBills
 
                                 'First check for ORItemLineRetList
                                 If Not billRet.ORItemLineRetList Is Nothing Then
-                                    ' Item lines and expense lines are exclusive here: expense
-                                    ' lines are read only when the bill returned no item-line
-                                    ' list.
                                     For lineFound = 0 To billRet.ORItemLineRetList.Count - 1
                                         'Reset our loop for lineItems
                                         Dim currLI As QBFC10.IORItemLineRet = billRet.ORItemLineRetList.GetAt(lineFound)
@@ -725,7 +722,8 @@ Module ModBills
 
                                     Next
 
-                                ElseIf Not billRet.ExpenseLineRetList Is Nothing Then
+                                End If
+                                If Not billRet.ExpenseLineRetList Is Nothing Then
                                     For lineFound = 0 To billRet.ExpenseLineRetList.Count - 1
                                         'Reset our loop for lineItems
                                         Dim currEI As QBFC10.IExpenseLineRet = billRet.ExpenseLineRetList.GetAt(lineFound)

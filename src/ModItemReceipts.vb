@@ -633,9 +633,7 @@ Module ModItemReceipts
 
                                 'Process LineItems
                                 If IncludeLineItems = True Then
-                                    ' Expense lines are read only when a receipt has no item-line
-                                    ' list. Every line row carries the receipt's TxnID as
-                                    ' ParentQBID.
+                                    ' Every line row carries the receipt's TxnID as ParentQBID.
                                     If IR.ORItemLineRetList IsNot Nothing Then
 
                                         Dim ilic As Integer = Nothing
@@ -733,8 +731,9 @@ Module ModItemReceipts
 
                                         Next ilic
 
-                                        'Process ExpenseLineItems
-                                    ElseIf IR.ExpenseLineRetList IsNot Nothing Then
+                                    End If
+                                    'Process ExpenseLineItems
+                                    If IR.ExpenseLineRetList IsNot Nothing Then
 
                                         Dim elic As Integer = Nothing
                                         Dim ExpLineRet As Interop.QBFC10.IExpenseLineRet = Nothing

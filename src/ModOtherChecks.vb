@@ -793,8 +793,6 @@ Module ModOtherChecks
 
                                 'Now populate the LineItem DataTable if appropriate
                                 If Not CheckRet.ORItemLineRetList Is Nothing Then
-                                    ' Expense lines are read only when the item line list is
-                                    ' absent, because of the ElseIf below.
                                     For ix = 0 To CheckRet.ORItemLineRetList.Count - 1
                                         Dim ItemLn As IORItemLineRet = CheckRet.ORItemLineRetList.GetAt(ix)
 
@@ -912,7 +910,8 @@ Module ModOtherChecks
                                         rowLI("BillableStatus") = Billable
                                         tempDS.Tables("tempLI").Rows.Add(rowLI)
                                     Next ix
-                                ElseIf Not CheckRet.ExpenseLineRetList Is Nothing Then
+                                End If
+                                If Not CheckRet.ExpenseLineRetList Is Nothing Then
                                     For iy = 0 To CheckRet.ExpenseLineRetList.Count - 1
 
                                         Dim ItemLn As IExpenseLineRet = CheckRet.ExpenseLineRetList.GetAt(iy)

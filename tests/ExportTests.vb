@@ -10,7 +10,7 @@ Public Class ExportTests
 
     ''' <summary>
     ''' For each table of the target list, the sample file's records its module reads (each name
-    ''' ending in Ret) and, where it reads line items, the list in a record that holds them.
+    ''' ending in Ret) and, where it reads line items, the lists in a record that hold them.
     ''' </summary>
     Private Shared ReadOnly Kinds As New Dictionary(Of String, String) From {
         {"All Accounts", "AccountRet"},
@@ -20,15 +20,15 @@ Public Class ExportTests
         {"All Transactions", "TransactionRet"},
         {"Bill Payments By Card", "BillPaymentCreditCardRet AppliedToTxnRetList"},
         {"Bill Payments By Check", "BillPaymentCheckRet AppliedToTxnRetList"},
-        {"Bills", "BillRet ORItemLineRetList"},
+        {"Bills", "BillRet ORItemLineRetList ExpenseLineRetList"},
         {"Credit Memos", "CreditMemoRet ORCreditMemoLineRetList"},
         {"Customer Payments", "ReceivePaymentRet AppliedToTxnRetList"},
         {"Deposits", "DepositRet DepositLineRetList"},
         {"Estimates", "EstimateRet OREstimateLineRetList"},
         {"Invoices", "InvoiceRet ORInvoiceLineRetList"},
-        {"Item Receipts", "ItemReceiptRet ORItemLineRetList"},
+        {"Item Receipts", "ItemReceiptRet ORItemLineRetList ExpenseLineRetList"},
         {"Journal Entries", "JournalEntryRet ORJournalLineList"},
-        {"Other Checks", "CheckRet ORItemLineRetList"},
+        {"Other Checks", "CheckRet ORItemLineRetList ExpenseLineRetList"},
         {"Purchase Orders", "PurchaseOrderRet ORPurchaseOrderLineRetList"},
         {"Sales Orders", "SalesOrderRet ORSalesOrderLineRetList"},
         {"Sales Receipts", "SalesReceiptRet ORSalesReceiptLineRetList"},
@@ -173,7 +173,7 @@ Public Class ExportTests
                      Assert.Equal(FieldNames(table, True).Concat({"RowID"}).OrderBy(Function(c) c), Columns(lines))
                      ' The first column after RowID links each line to its record; the line's first
                      ' value (its TxnLineID, TxnID or item name) is in one of its columns.
-                     Dim expectedLines = records.SelectMany(Function(r) r.Elements(names.Last()).Elements().Select(Function(l) {key(r), l.Descendants().First(Function(d) Not d.HasElements).Value})).ToList()
+                     Dim expectedLines = records.SelectMany(Function(r) r.Elements().Where(Function(e) names.Contains(e.Name.LocalName)).Elements().Select(Function(l) {key(r), l.Descendants().First(Function(d) Not d.HasElements).Value})).ToList()
                      Assert.NotEmpty(expectedLines)
                      Assert.Equal(expectedLines.Select(Function(l) l(0)).OrderBy(Function(k) k), Values(lines, lines.Columns(1).ColumnName))
                      Dim rows = lines.Rows.Cast(Of DataRow).Select(Function(row) row.ItemArray.Select(Function(v) v.ToString()).ToArray()).ToList()
@@ -222,6 +222,23 @@ Public Class ExportTests
                  Assert.Equal(1, SampleRecords(start, "Item Receipts").Count)
                  Export(start)
                  Assert.Equal(1L, CLng(Scalar("SELECT Count(*) FROM ExportResults")))
+             End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' Issue 11: a bill with item lines and expense lines gives a line row for each of them.
+    ''' </summary>
+    <Fact>
+    Public Sub ABillKeepsBothItemAndExpenseLines()
+        OnUi(Sub()
+                 Dim start = ConnectedStart()
+                 Choose(start, "Bills")
+                 Export(start)
+                 Dim bill = SampleRecords(start, "Bills").First()
+                 Dim lineIDs = {"ORItemLineRetList", "ExpenseLineRetList"}.SelectMany(Function(l) bill.Element(l).Elements().Select(Function(line) line.Element("TxnLineID").Value))
+                 Assert.Equal(4, lineIDs.Count)
+                 Dim rows = Read("SELECT * FROM LineItemResults").Select("ParentQBID = '" & bill.Element("TxnID").Value & "'")
+                 Assert.Equal(lineIDs.OrderBy(Function(v) v), rows.Select(Function(r) r("QuickbooksID").ToString()).OrderBy(Function(v) v))
              End Sub)
     End Sub
 

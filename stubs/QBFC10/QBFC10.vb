@@ -44,6 +44,7 @@ Namespace Interop.QBFC10
     Public Interface IResponse
         ReadOnly Property StatusCode As Integer
         ReadOnly Property StatusMessage As String
+        ReadOnly Property StatusSeverity As String
         ReadOnly Property Type As IResponseType
         ''' <summary>The list of records (cast it to the query's list interface), or Nothing.</summary>
         ReadOnly Property Detail As Object
@@ -151,6 +152,7 @@ Namespace Interop.QBFC10
             Return New XElement("Response",
                 New XElement("StatusCode", If(found, 0, 1)),
                 New XElement("StatusMessage", If(found, "Status OK", "A query request did not find a matching object in QuickBooks")),
+                New XElement("StatusSeverity", "Info"),
                 New XElement("Type", "rt" & kind & "QueryRs"),
                 If(found, detail, Nothing))
         End Function

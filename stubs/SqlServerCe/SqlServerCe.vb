@@ -184,8 +184,12 @@ Namespace System.Data.SqlServerCe
             Return New SqlBoolean(CBool(Item(ordinal)))
         End Function
 
-        Public Sub Dispose() Implements IDisposable.Dispose
+        Public Sub Close()
             rows = New List(Of Object())
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Close()
         End Sub
     End Class
 

@@ -132,7 +132,12 @@ Public Class ConSettings
             sessionManager.OpenConnection("", ConnName.ToString) 'Connect and name app
             ' omDontCare accepts the company file whether it is open in single-user or multi-user
             ' mode.
-            sessionManager.BeginSession("", Interop.QBFC10.ENOpenMode.omDontCare) 'Start user session
+            Try
+                sessionManager.BeginSession("", Interop.QBFC10.ENOpenMode.omDontCare) 'Start user session
+            Catch
+                sessionManager.CloseConnection() 'Disconnect
+                Throw
+            End Try
 
             sessionManager.EndSession() 'Terminate user session
             sessionManager.CloseConnection() 'Disconnect
@@ -189,10 +194,11 @@ Public Class ConSettings
     End Sub
 
     ''' <summary>
-    ''' Exit Try still runs Finally, so the dialog closes and a waiting export resumes even when a
-    ''' check below fails.
+    ''' Exit Try still runs Finally, but the dialog only closes and a waiting export only resumes
+    ''' once the checks below pass.
     ''' </summary>
     Private Sub BTN_Save_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BTN_Save.Click
+        Dim inputOK As Boolean = False
         Try
             If TB_ConnName.Text = "" Then
                 MessageBox.Show("Please specify a connection name in the textbox above and try again.", "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -203,6 +209,8 @@ Public Class ConSettings
                 MessageBox.Show("Please specify the version of QuickBooks you are currently using and try again.", "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Exit Try
             End If
+
+            inputOK = True
 
             'Set connection variables
             Dim ConnName As String = TB_ConnName.Text.ToString()
@@ -251,9 +259,11 @@ Public Class ConSettings
         Finally
             ' Close raises FormClosing first, which can call Application.Exit when this is the
             ' only open form. ExportResumed runs after that.
-            Me.Close()
-            If Start.settingsFromSync = True Then
-                Start.ExportResumed()
+            If inputOK Then
+                Me.Close()
+                If Start.settingsFromSync = True Then
+                    Start.ExportResumed()
+                End If
             End If
         End Try
 

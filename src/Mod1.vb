@@ -659,9 +659,16 @@ Module Mod1
             End If
 
         Catch ex As Exception
-            ' An exception from the dispatch or from saving settings skips the counter and only
-            ' clears isSyncUnderway. The progress bar and buttons are left as they were.
+            ' An exception from the dispatch or from saving settings skips the counter, clears
+            ' isSyncUnderway, shows the error and restores the idle layout.
             Start.isSyncUnderway = False
+            MessageBox.Show(ex.Message, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Start.ProgressBar1.Value = 0
+            Start.ProgressBar1.Visible = False
+            Start.LBL_Status.Visible = False
+            Start.BTN_Cancel.Enabled = False
+            Start.BTN_Export.Enabled = True
+            Start.TabControl1.Enabled = True
 
         End Try
     End Sub

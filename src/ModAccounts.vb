@@ -101,6 +101,9 @@ Module ModAccounts
             ' The session may never have opened, so errors from ending it are ignored.
             Try
                 SessMgr.EndSession()
+            Catch Ex2 As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch Ex2 As Exception
                 ' Nothing to do
@@ -114,6 +117,12 @@ Module ModAccounts
             Catch EX As Exception
                 conFailMsg = EX.Message.ToString
                 isSQLConFailure = True
+                Try
+                    SessMgr.EndSession()
+                    SessMgr.CloseConnection()
+                Catch Ex2 As Exception
+                    ' Nothing to do
+                End Try
             End Try
         End If
 
@@ -171,12 +180,13 @@ Module ModAccounts
         End If
     End Sub
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
-        ' DisposeBW runs before any message is shown. On error, neither ExportComplete nor
-        ' ExportCancelled is called, so Start only sees the message box.
+        ' DisposeBW runs before any message is shown. On error, the message box is shown and
+        ' ExportCancelled is called.
         If Not e.Error Is Nothing Then
             'work has generated a fault
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             'BW completed successfully
             DisposeBW()
@@ -223,6 +233,7 @@ Module ModAccounts
             End If
         End While
 
+        thread_reader.Close()
         'build current ExportResults table structure
         thread_cmd.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
         thread_reader = thread_cmd.ExecuteReader
@@ -235,6 +246,7 @@ Module ModAccounts
             End If
         End While
 
+        thread_reader.Close()
         'clear data from exportresults
         thread_cmd.CommandText = "DELETE From ExportResults"
         thread_cmd.ExecuteNonQuery()
@@ -255,6 +267,7 @@ Module ModAccounts
                 End If
             End While
 
+            thread_reader.Close()
             'build current LineItemResults table structure
             thread_cmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
             thread_reader = thread_cmd.ExecuteReader
@@ -265,6 +278,7 @@ Module ModAccounts
                 End If
             End While
 
+            thread_reader.Close()
             'clear data from LineItemReulsts
             thread_cmd.CommandText = "DELETE From LineItemResults"
             thread_cmd.ExecuteNonQuery()
@@ -329,6 +343,7 @@ Module ModAccounts
         While thread_reader.Read
             thread_data.Tables("temp").Columns.Add(thread_reader.Item(0).ToString)
         End While
+        thread_reader.Close()
         If IncludeLineItems Then
             thread_cmd.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
             thread_reader = thread_cmd.ExecuteReader
@@ -367,8 +382,10 @@ Module ModAccounts
         'get the first child in the response list
         response = responseList.GetAt(0)
 
-        ' A nonzero status, or the type check below failing, skips extraction without raising. The
-        ' worker then still finalizes, and Start.ExportComplete runs with an empty ExportResults.
+        ' An error status raises an error, which OnWorkComplete then shows in a message box. Any
+        ' other nonzero status, or the type check below failing, skips extraction without raising.
+        ' The worker then still finalizes, and Start.ExportComplete runs with an empty
+        ' ExportResults.
         If response.StatusCode = 0 Then     'step # 1: process response status code
 
             'get the response type
@@ -573,7 +590,8 @@ Module ModAccounts
 
                 Next
             End If
-
+        ElseIf response.StatusSeverity = "Error" Then
+            Throw New Exception(response.StatusMessage)
         End If
 
 
@@ -675,6 +693,7 @@ Module ModAccounts
                 Next
             End If
 
+            thread_reader.Close()
             'delete all UDF columns from ExportResults database that have been given an "excluded" status
             thread_cmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'"
             thread_reader = thread_cmd.ExecuteReader

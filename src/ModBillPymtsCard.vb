@@ -95,6 +95,9 @@ Module ModBillPymtsCard
             ' connect.
             Try
                 SessMgr.EndSession()
+            Catch ex2 As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch ex2 As Exception
             End Try
@@ -108,6 +111,11 @@ Module ModBillPymtsCard
             Catch ex As Exception
                 conFailMsg = ex.Message.ToString
                 isSQLConFailure = True
+                Try
+                    SessMgr.EndSession()
+                    SessMgr.CloseConnection()
+                Catch ex2 As Exception
+                End Try
             End Try
         End If
 
@@ -179,6 +187,7 @@ Module ModBillPymtsCard
             ' Resources are released on every path before the form is notified.
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             ' Without an error, exactly one of ExportComplete or ExportCancelled is called,
@@ -235,6 +244,7 @@ Module ModBillPymtsCard
 
         'Add All the Fields
         FieldCheck_comm.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
+        reader.Close()
         reader = FieldCheck_comm.ExecuteReader
         While reader.Read
             If reader.Item(0) IsNot DBNull.Value Then
@@ -251,6 +261,7 @@ Module ModBillPymtsCard
             '-------Do Same for Line Items-------'
             'Drop all the custom Fields
             FieldCheck_comm.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
+            reader.Close()
             reader = FieldCheck_comm.ExecuteReader
             While reader.Read
                 If reader.Item(0) IsNot DBNull.Value Then
@@ -264,6 +275,7 @@ Module ModBillPymtsCard
 
             'Add All the Fields
             FieldCheck_comm.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
+            reader.Close()
             reader = FieldCheck_comm.ExecuteReader
             While reader.Read
                 If reader.Item(0) IsNot DBNull.Value Then
@@ -323,6 +335,7 @@ Module ModBillPymtsCard
 
         'Define columns in datatable from custom fields
         FieldCheck_comm.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "'"
+        reader.Close()
         reader = FieldCheck_comm.ExecuteReader
         While reader.Read
             resultSet.Tables("temp").Columns.Add(reader.Item(0).ToString)
@@ -330,6 +343,7 @@ Module ModBillPymtsCard
 
         If IncludeLineItems = True Then
             FieldCheck_comm.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
+            reader.Close()
             reader = FieldCheck_comm.ExecuteReader
             While reader.Read
                 resultSet.Tables("tempLI").Columns.Add(reader.Item(0).ToString)
@@ -368,8 +382,9 @@ Module ModBillPymtsCard
         ' Only the first response is read, because only one request was appended.
         RetResponse = ResponseList.GetAt(0)
 
-        ' On a non-zero status, or a response of another type, no rows are built. The run still
-        ' finishes and reports completion with empty tables.
+        ' An error status ends the run with its message. On any other non-zero status, or a response
+        ' of another type, no rows are built. The run still finishes and reports completion with
+        ' empty tables.
         If RetResponse.StatusCode = 0 Then
             Response = RetResponse.Type
             If Response.GetValue = 1122 Then
@@ -572,6 +587,8 @@ Module ModBillPymtsCard
                 End If
 
             End If
+        ElseIf RetResponse.StatusSeverity = "Error" Then
+            Throw New Exception(RetResponse.StatusMessage)
         End If
 
         If IsSyncCancelled = False Then
@@ -684,6 +701,7 @@ Module ModBillPymtsCard
 
             'Remove all the excess columns that aren't to be included
             FieldCheck_comm.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'"
+            reader.Close()
             reader = FieldCheck_comm.ExecuteReader
             While reader.Read
                 If reader.Item(0) IsNot DBNull.Value Then

@@ -85,6 +85,9 @@ Module ModClasses
             ' Cleanup errors are ignored because the session may never have begun.
             Try
                 SessMgr.EndSession()
+            Catch eex As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch eex As Exception
             End Try
@@ -109,6 +112,11 @@ Module ModClasses
 
         If isSQLConFailure = True Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch eex As Exception
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbNewLine & vbNewLine & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
         End If
@@ -164,6 +172,7 @@ Module ModClasses
         If (e.Error IsNot Nothing) Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString())
+            Start.ExportCancelled()
         Else
             DisposeBW()
             If IsSyncCancelled = False Then
@@ -216,6 +225,7 @@ Module ModClasses
 
   
         thread_cmd.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
+        check_reader.Close()
         check_reader = thread_cmd.ExecuteReader
         While check_reader.Read
             If check_reader.Item(0) IsNot System.DBNull.Value Then
@@ -234,6 +244,7 @@ Module ModClasses
         If IncludeLineItems = True Then
             'Clear Any Extra Column Data
             thread_cmd.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
+            check_reader.Close()
             check_reader = thread_cmd.ExecuteReader
             While check_reader.Read
                 If check_reader.Item(0) IsNot System.DBNull.Value Then
@@ -245,6 +256,7 @@ Module ModClasses
             End While
 
             thread_cmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
+            check_reader.Close()
             check_reader = thread_cmd.ExecuteReader
             While check_reader.Read
                 If check_reader.Item(0) IsNot System.DBNull.Value Then
@@ -300,6 +312,7 @@ Module ModClasses
         ' The temp columns come from the same Fields rows as the ExportResults columns, so the
         ' names line up for the INSERT below.
         thread_cmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "'"
+        check_reader.Close()
         check_reader = thread_cmd.ExecuteReader
         While check_reader.Read
             ResultDS.Tables("temp").Columns.Add(check_reader.Item(0).ToString())
@@ -307,6 +320,7 @@ Module ModClasses
 
         If IncludeLineItems = True Then
             thread_cmd.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
+            check_reader.Close()
             check_reader = thread_cmd.ExecuteReader
             While check_reader.Read
                 ResultDS.Tables("tempLI").Columns.Add(check_reader.Item(0).ToString())
@@ -319,8 +333,8 @@ Module ModClasses
         ' Only one request was appended, so its response is the first in the list.
         responce = respList.GetAt(0)
 
-        ' Any nonzero status skips the loop. The temp table stays empty, and finalizing still runs
-        ' and inserts nothing.
+        ' An error status ends the run with its message. Any other nonzero status skips the loop.
+        ' The temp table stays empty, and finalizing still runs and inserts nothing.
         If responce.StatusCode = 0 Then
             respType = responce.Type
 
@@ -429,6 +443,8 @@ Module ModClasses
                 End If
 
             End If
+        ElseIf responce.StatusSeverity = "Error" Then
+            Throw New Exception(responce.StatusMessage)
         End If
 
 
@@ -547,6 +563,7 @@ Module ModClasses
             ' All fields are inserted first, and the columns marked as not included are dropped
             ' afterwards. IsIncluded is compared with the text 'False'.
             thread_cmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'"
+            check_reader.Close()
             check_reader = thread_cmd.ExecuteReader
             While check_reader.Read
                 If check_reader.Item(0) IsNot System.DBNull.Value Then

@@ -86,6 +86,9 @@ Module ModCreditMemos
             ' ignored.
             Try
                 SessMgr.EndSession()
+            Catch exx As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch exx As Exception
             End Try
@@ -108,6 +111,11 @@ Module ModCreditMemos
         End If
         If isSQLConFailure = True Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch exx As Exception
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbCrLf & vbCrLf _
                             & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
@@ -154,13 +162,14 @@ Module ModCreditMemos
 
     ''' <summary>
     ''' DisposeBW runs first on both paths, so the connection and session are released before the
-    ''' form is told the outcome. When the worker threw, only the error text is shown. Neither
-    ''' ExportComplete nor ExportCancelled is called.
+    ''' form is told the outcome. When the worker threw, the error text is shown and
+    ''' ExportCancelled is called.
     ''' </summary>
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
         If Not e.Error Is Nothing Then 'worker was disposed by an unhandled exception
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             If Not IsSyncCancelled = True Then Start.ExportComplete()
@@ -210,6 +219,7 @@ Module ModCreditMemos
                 End If
             End If
         End While
+        sql_rdr.Close()
         sql_chk.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
         sql_rdr = sql_chk.ExecuteReader()
         While sql_rdr.Read()
@@ -218,6 +228,7 @@ Module ModCreditMemos
                 sql_chk.ExecuteNonQuery()
             End If
         End While
+        sql_rdr.Close()
         ' Previous results are deleted here, before Quickbooks is queried. A cancelled or failed
         ' export therefore leaves the table empty, with its rebuilt columns.
         sql_chk.CommandText = "DELETE From ExportResults"
@@ -235,6 +246,7 @@ Module ModCreditMemos
                     End If
                 End If
             End While
+            sql_rdr.Close()
             ' The line item table is rebuilt the same way, but only when line items are requested.
             ' Otherwise its contents are left untouched.
             sql_chk.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
@@ -245,6 +257,7 @@ Module ModCreditMemos
                     sql_chk.ExecuteNonQuery()
                 End If
             End While
+            sql_rdr.Close()
             sql_chk.CommandText = "DELETE From LineItemResults"
             sql_chk.ExecuteNonQuery()
         End If
@@ -296,6 +309,7 @@ Module ModCreditMemos
         While sql_rdr.Read()
             DS.Tables("temp").Columns.Add(sql_rdr(0).ToString)
         End While
+        sql_rdr.Close()
         If IncludeLineItems = True Then
             sql_chk.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
             sql_rdr = sql_chk.ExecuteReader
@@ -304,6 +318,7 @@ Module ModCreditMemos
                 ' listed there for this RecordType.
                 DS.Tables("tempLI").Columns.Add(sql_rdr(0).ToString)
             End While
+            sql_rdr.Close()
         End If
 
         CM_QBID = Nothing
@@ -381,8 +396,8 @@ Module ModCreditMemos
         If pRS2.StatusCode = 0 Then
             wrkRS = pRS2.Type
             ' The list is read only when the response type equals 1037. For any other type, or a
-            ' non-zero status above, the loop is skipped. The code then goes on to the finalizing
-            ' step with empty tables, which still drops the excluded columns.
+            ' non-zero status that is not an error, the loop is skipped. The code then goes on to
+            ' the finalizing step with empty tables, which still drops the excluded columns.
             If wrkRS.GetValue = 1037 Then
                 pRSLine = CType(pRS2.Detail, ICreditMemoRetList)
                 ' count holds the last index, not the number of records. Five credit memos give
@@ -795,6 +810,8 @@ Module ModCreditMemos
                     Next i
                 End If
             End If
+        ElseIf pRS2.StatusSeverity = "Error" Then
+            Throw New Exception(pRS2.StatusMessage)
         End If
         If Not IsSyncCancelled = True Then
             worker.ReportProgress(100, "Status: Finalizing ...")

@@ -74,6 +74,9 @@ Module ModCustomerMessages
             ' The session may never have been opened, so errors while closing it are ignored.
             Try
                 SessMgr.EndSession()
+            Catch
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch
             End Try
@@ -100,6 +103,11 @@ Module ModCustomerMessages
 
         If isSQLConFailure = True Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbCrLf & vbCrLf & "Details: " + conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             My.Forms.Start.ExportCancelled()
         End If
@@ -147,11 +155,11 @@ Module ModCustomerMessages
     End Sub
 
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
-        ' On a worker error, neither ExportComplete nor ExportCancelled is called. Only the
-        ' message is shown.
+        ' On a worker error, the message is shown and the export is treated as cancelled.
         If (Not (e.Error) Is Nothing) Then
             Call DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            My.Forms.Start.ExportCancelled()
         Else
             DisposeBW()
             If IsSyncCancelled = False Then
@@ -199,6 +207,7 @@ Module ModCustomerMessages
 
         ' Add columns to ExportResults table based on fields selected from setup window
         cmd.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" + FieldType + "'"
+        SQLReader.Close()
         SQLReader = cmd.ExecuteReader
         While SQLReader.Read
             If SQLReader(0) IsNot DBNull.Value Then
@@ -215,6 +224,7 @@ Module ModCustomerMessages
         If IncludeLineItems = True Then
             ' Remove existing columns from LineItemResults table
             cmd.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
+            SQLReader.Close()
             SQLReader = cmd.ExecuteReader
             While SQLReader.Read
                 If SQLReader(0) IsNot DBNull.Value Then
@@ -227,6 +237,7 @@ Module ModCustomerMessages
 
             ' Add columns to LineItemResults table based on fields selected from setup window
             cmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" + FieldType + "'"
+            SQLReader.Close()
             SQLReader = cmd.ExecuteReader
             While SQLReader.Read
                 If SQLReader(0) IsNot DBNull.Value Then
@@ -266,6 +277,7 @@ Module ModCustomerMessages
         exprtLI_row = Nothing
 
         cmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" + FieldType + "'"
+        SQLReader.Close()
         SQLReader = cmd.ExecuteReader
         While SQLReader.Read
             exprt_temp.Tables("temp").Columns.Add(SQLReader(0).ToString)
@@ -273,6 +285,7 @@ Module ModCustomerMessages
 
         If IncludeLineItems = True Then
             cmd.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" + FieldType + "'"
+            SQLReader.Close()
             SQLReader = cmd.ExecuteReader
             While SQLReader.Read
                 exprt_temp.Tables("tempLI").Columns.Add(SQLReader(0).ToString)
@@ -291,8 +304,8 @@ Module ModCustomerMessages
         resp_list = MsgSet_Resp.ResponseList
         resp = resp_list.GetAt(0)
 
-        ' A non-zero status adds no rows either. The run still finishes as a completed export with
-        ' an empty table.
+        ' An error status ends the run with its message. Any other non-zero status adds no rows
+        ' either. The run still finishes as a completed export with an empty table.
         If resp.StatusCode = 0 Then
             resp_type = resp.Type
             ' Only a response of this type is read as a customer message list. Any other type
@@ -348,6 +361,8 @@ Module ModCustomerMessages
                     Next
                 End If
             End If
+        ElseIf resp.StatusSeverity = "Error" Then
+            Throw New Exception(resp.StatusMessage)
         End If
 
         If IsSyncCancelled = False Then
@@ -457,6 +472,7 @@ Module ModCustomerMessages
             ' 'False' are dropped only after the insert, so the column list above always matches
             ' the temporary table.
             cmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" + FieldType + "' AND IsIncluded = 'False'"
+            SQLReader.Close()
             SQLReader = cmd.ExecuteReader
             While SQLReader.Read
                 If SQLReader(0) IsNot DBNull.Value Then

@@ -72,6 +72,9 @@ Module ModCustomerPayments
             ' The session may never have opened, so cleanup errors are ignored.
             Try
                 SessMgr.EndSession()
+            Catch ex1 As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch ex1 As Exception
                 'nothing to do here
@@ -86,6 +89,12 @@ Module ModCustomerPayments
             Catch ex As Exception
                 conFailMsg = ex.Message.ToString
                 isSQLConFailure = True
+                Try
+                    SessMgr.EndSession()
+                    SessMgr.CloseConnection()
+                Catch ex1 As Exception
+                    'nothing to do here
+                End Try
             End Try
         End If
 
@@ -140,13 +149,14 @@ Module ModCustomerPayments
         worker.CancelAsync()
     End Sub
     ''' <summary>
-    ''' On error, only the message is shown. Neither ExportComplete nor ExportCancelled is called.
+    ''' On error, the message is shown and ExportCancelled is called.
     ''' </summary>
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         If e.Error IsNot Nothing Then
             '--added to catch mem leaks by disposing the bw. otherwise bw keeps running memleak
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
 
             DisposeBW()
@@ -189,6 +199,7 @@ Module ModCustomerPayments
             End If
         Loop
 
+        SQLread.Close()
         SQLcmd.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
         SQLread = SQLcmd.ExecuteReader()
         Do While SQLread.Read()
@@ -207,6 +218,7 @@ Module ModCustomerPayments
         ' LineItemResults is rebuilt and cleared only when line items are requested. Otherwise it
         ' keeps whatever the previous export left in it.
         If IncludeLineItems = True Then 'This deletes all Line Item fields and prepares the For new fields
+            SQLread.Close()
             SQLcmd.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
             SQLread = SQLcmd.ExecuteReader()
             Do While SQLread.Read()
@@ -218,6 +230,7 @@ Module ModCustomerPayments
                 End If
             Loop
 
+            SQLread.Close()
             SQLcmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
             SQLread = SQLcmd.ExecuteReader()
             Do While SQLread.Read()
@@ -276,6 +289,7 @@ Module ModCustomerPayments
         Dim drrsLI As DataRow = Nothing
 
 
+        SQLread.Close()
         SQLcmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "'"
         SQLread = SQLcmd.ExecuteReader() 'Add dsFields columns To dsResults
 
@@ -287,6 +301,7 @@ Module ModCustomerPayments
         Loop
 
         If IncludeLineItems = True Then
+            SQLread.Close()
             SQLcmd.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
             SQLread = SQLcmd.ExecuteReader() 'Add dsFields columns To dsResults
             Do While SQLread.Read()
@@ -572,6 +587,8 @@ Module ModCustomerPayments
 
                 End If 'If CustRetLastIndex + 1 > 0 Then
             End If
+        ElseIf response.StatusSeverity = "Error" Then
+            Throw New Exception(response.StatusMessage)
         End If 'If response.StatusCode = 0 Then
 
         '-------------------process data-------------------------
@@ -682,6 +699,7 @@ Module ModCustomerPayments
             ' every Fields column, so dropping them first would make it fail. Custom CSTM_ columns
             ' are not in Fields, so they are never dropped here; the full rebuild at the start of
             ' the next run removes them.
+            SQLread.Close()
             SQLcmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'" 'This deletes only those columns that are marked 'not included' on export fields
             SQLread = SQLcmd.ExecuteReader()
             Do While SQLread.Read()

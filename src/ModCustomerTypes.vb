@@ -80,6 +80,10 @@ Module ModCustomerTypes
             ' The session may never have opened, so failures while closing it are ignored.
             Try
                 SessMgr.EndSession()
+            Catch ex1 As Exception
+
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch ex1 As Exception
 
@@ -104,6 +108,14 @@ Module ModCustomerTypes
 
         If isSQLConFailure Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+            Catch ex As Exception
+            End Try
+            Try
+                SessMgr.CloseConnection()
+            Catch ex As Exception
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbNewLine & vbNewLine & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
         End If
@@ -146,11 +158,11 @@ Module ModCustomerTypes
     End Sub
 
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
-        ' When the worker throws, only the message is shown. Neither ExportComplete nor
-        ' ExportCancelled is called on Start.
+        ' When the worker throws, the message is shown and ExportCancelled is called on Start.
         If e.Error IsNot Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             If IsSyncCancelled = False Then
@@ -198,6 +210,7 @@ Module ModCustomerTypes
             End While
 
             prepCMD.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
+            ColdrMain.Close()
             ColdrMain = prepCMD.ExecuteReader()
             While ColdrMain.Read
                 If Not ColdrMain.Item(0) Is DBNull.Value Then
@@ -214,6 +227,7 @@ Module ModCustomerTypes
             If IncludeLineItems = True Then
                 'Adds new fields to existing LineItemResults table. Surely another crappy way to do this but seems to work.
                 prepCMD.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
+                ColdrMain.Close()
                 ColdrMain = prepCMD.ExecuteReader()
 
                 While ColdrMain.Read
@@ -226,6 +240,7 @@ Module ModCustomerTypes
                 End While
 
                 prepCMD.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
+                ColdrMain.Close()
                 ColdrMain = prepCMD.ExecuteReader()
                 While ColdrMain.Read
 
@@ -274,6 +289,7 @@ Module ModCustomerTypes
 
             'Build datatable based on user-chosen fields
         prepCMD.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "'"
+        ColdrMain.Close()
         ColdrMain = prepCMD.ExecuteReader()
         While ColdrMain.Read
             ' Columns are added with no type, so they default to String, in the order the Fields
@@ -284,6 +300,7 @@ Module ModCustomerTypes
         'If line items are to be included, populate line item results table
         If IncludeLineItems = True Then
             prepCMD.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
+            ColdrMain.Close()
             ColdrMain = prepCMD.ExecuteReader()
             While ColdrMain.Read
                 ds.Tables("tempLI").Columns.Add(ColdrMain.Item(0).ToString)
@@ -305,8 +322,12 @@ Module ModCustomerTypes
             responseList = responseSet.ResponseList
             response = responseList.GetAt(0)
 
-            ' A non-zero status skips collection, but IsSyncCancelled stays False. The run still
-            ' finalizes with zero rows and reports ExportComplete.
+            ' An error status ends the run through OnWorkComplete's error branch. Any other non-zero
+            ' status skips collection, but IsSyncCancelled stays False. The run still finalizes with
+            ' zero rows and reports ExportComplete.
+            If response.StatusSeverity = "Error" Then
+                Throw New Exception(response.StatusMessage)
+            End If
             If response.StatusCode = 0 Then
                 responseType = response.Type()
                 If responseType.GetValue = QBFC10.ENResponseType.rtCustomerTypeQueryRs Then
@@ -514,6 +535,7 @@ Module ModCustomerTypes
             'If the user opted to leave out specific fields, remove those columns from the ExportedResults table now
 
             prepCMD.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'"
+            ColdrMain.Close()
             ColdrMain = prepCMD.ExecuteReader
             While ColdrMain.Read
                 If Not ColdrMain.Item(0) Is DBNull.Value Then

@@ -115,6 +115,9 @@ Module ModCustomers
             Try
 
                 SessMgr.EndSession()
+            Catch exdel As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
 
             Catch exdel As Exception
@@ -152,6 +155,15 @@ Module ModCustomers
         If isSQLConFailure = True Then
 
             isInitializing = False
+
+            Try
+
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+
+            Catch exdel As Exception
+
+            End Try
 
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbNewLine & vbNewLine & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
 
@@ -228,6 +240,8 @@ Module ModCustomers
             DisposeBW()
 
             MessageBox.Show(e.Error.Message.ToString())
+
+            Start.ExportCancelled()
 
         Else
 
@@ -367,6 +381,7 @@ Module ModCustomers
 
         End While
 
+        l_dtr_fields.Close()
         l_cmd_fields.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
 
         l_dtr_fields = l_cmd_fields.ExecuteReader
@@ -391,6 +406,7 @@ Module ModCustomers
         ' keeps its previous columns and rows.
         If IncludeLineItems = True Then
 
+            l_dtr_fields.Close()
             l_cmd_fields.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
 
             l_dtr_fields = l_cmd_fields.ExecuteReader
@@ -406,6 +422,7 @@ Module ModCustomers
 
             End While
 
+            l_dtr_fields.Close()
             l_cmd_fields.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
 
             l_dtr_fields = l_cmd_fields.ExecuteReader
@@ -460,6 +477,8 @@ Module ModCustomers
         Dim dtr_temp As DataRow = Nothing
         Dim dLi_temp As DataRow = Nothing
 
+        l_dtr_fields.Close()
+
         l_cmd_fields.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "'"
 
         l_dtr_fields = l_cmd_fields.ExecuteReader
@@ -473,6 +492,7 @@ Module ModCustomers
 
         If IncludeLineItems = True Then
 
+            l_dtr_fields.Close()
             l_cmd_fields.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
 
             l_dtr_fields = l_cmd_fields.ExecuteReader
@@ -547,8 +567,9 @@ Module ModCustomers
         ' Only one request was appended, so its response is at index 0.
         cqRet = cqList.GetAt(0)
 
-        ' Status code 0 means the query succeeded. Any other status adds no rows, but the run
-        ' still goes on to finalize and reports completion with an empty table.
+        ' Status code 0 means the query succeeded. An error status stops the run with the status
+        ' message from QuickBooks. Any other status adds no rows, but the run still goes on to
+        ' finalize and reports completion with an empty table.
         If cqRet.StatusCode = 0 Then
 
             resType = cqRet.Type
@@ -973,6 +994,8 @@ Module ModCustomers
 
                 End If
             End If
+        ElseIf cqRet.StatusSeverity = "Error" Then
+            Throw New Exception(cqRet.StatusMessage)
         End If
 
         If IsSyncCancelled = False Then
@@ -1087,6 +1110,7 @@ Module ModCustomers
 
             ' Excluded fields are dropped only after the rows are inserted, because the INSERT
             ' column list includes every Fields entry. IsIncluded is compared as the text 'False'.
+            l_dtr_fields.Close()
             l_cmd_fields.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'"
 
             l_dtr_fields = l_cmd_fields.ExecuteReader

@@ -82,6 +82,9 @@ Module ModDiscountItems
             ' error.
             Try
                 SessMgr.EndSession()
+            Catch ex2 As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch ex2 As Exception
 
@@ -106,6 +109,12 @@ Module ModDiscountItems
 
         If isSQLConFailure Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch ex As Exception
+
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbNewLine & vbNewLine & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
         End If
@@ -150,11 +159,11 @@ Module ModDiscountItems
     End Sub
 
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
-        ' When OnWork throws, only the error message is shown, and neither ExportComplete nor
-        ' ExportCancelled is called.
+        ' When OnWork throws, the error message is shown and ExportCancelled is called.
         If e.Error IsNot Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             If IsSyncCancelled = False Then Start.ExportComplete()
@@ -202,6 +211,7 @@ Module ModDiscountItems
             End If
         End While
 
+        reader.Close()
         cmd.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
         reader = cmd.ExecuteReader()
         While reader.Read()
@@ -218,6 +228,7 @@ Module ModDiscountItems
         cmd.ExecuteNonQuery()
 
         If IncludeLineItems Then
+            reader.Close()
             cmd.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
             reader = cmd.ExecuteReader()
             While reader.Read()
@@ -227,6 +238,7 @@ Module ModDiscountItems
                 End If
             End While
 
+            reader.Close()
             cmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
             reader = cmd.ExecuteReader()
             While reader.Read()
@@ -271,6 +283,7 @@ Module ModDiscountItems
         newRow = Nothing
         newRowLI = Nothing
 
+        reader.Close()
         cmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "'"
         reader = cmd.ExecuteReader()
         While reader.Read()
@@ -280,6 +293,7 @@ Module ModDiscountItems
         End While
 
         If IncludeLineItems Then
+            reader.Close()
             cmd.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
             reader = cmd.ExecuteReader()
             While reader.Read()
@@ -327,7 +341,8 @@ Module ModDiscountItems
         Dim ValuesLI As String
         Dim sbValuesLI As StringBuilder
 
-        ' A non-zero status code skips the record loop. The run then finishes as a normal export
+        ' An error status ends the run with the Quickbooks status message as its error. Any other
+        ' non-zero status code skips the record loop, and the run then finishes as a normal export
         ' with an empty table.
         If response.StatusCode = 0 Then
             responseType = response.Type
@@ -480,6 +495,8 @@ Module ModDiscountItems
                     Next
                 End If
             End If
+        ElseIf response.StatusSeverity = "Error" Then
+            Throw New Exception(response.StatusMessage)
         End If
 
         If Not IsSyncCancelled Then
@@ -575,6 +592,7 @@ Module ModDiscountItems
             End If
 
             'Remove the columns the user excluded
+            reader.Close()
             cmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'"
             reader = cmd.ExecuteReader()
             While reader.Read()

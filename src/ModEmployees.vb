@@ -85,6 +85,9 @@ Module ModEmployees
             ' ignored.
             Try
                 SessMgr.EndSession()
+            Catch
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch
             End Try
@@ -109,6 +112,11 @@ Module ModEmployees
 
         If isSQLConFailure Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." + vbNewLine + vbNewLine + "Details: " + conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
         End If
@@ -163,6 +171,7 @@ Module ModEmployees
         If (e.Error IsNot Nothing) Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString())
+            Start.ExportCancelled()
         Else
             DisposeBW()
             ' IsSyncCancelled is set only inside the record loop of OnWork.
@@ -216,6 +225,7 @@ Module ModEmployees
         ' Columns are recreated in the order the Fields rows are returned, with the SQL type
         ' stored for each field.
         delCmd.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" + FieldType + "'"
+        rdr.Close()
         rdr = delCmd.ExecuteReader()
         While rdr.Read()
             If rdr(0) IsNot DBNull.Value Then
@@ -231,6 +241,7 @@ Module ModEmployees
         ' Line item tables are rebuilt and cleared only when that option is chosen.
         If IncludeLineItems Then
             delCmd.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
+            rdr.Close()
             rdr = delCmd.ExecuteReader()
             While rdr.Read()
                 If rdr(0) IsNot DBNull.Value Then
@@ -243,6 +254,7 @@ Module ModEmployees
             End While
 
             delCmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" + FieldType + "'"
+            rdr.Close()
             rdr = delCmd.ExecuteReader()
             While rdr.Read()
                 If rdr(0) IsNot DBNull.Value Then
@@ -313,6 +325,7 @@ Module ModEmployees
         Dim dr As System.Data.DataRow = Nothing
         Dim drLI As System.Data.DataRow = Nothing
         delCmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" + FieldType + "'"
+        rdr.Close()
         rdr = delCmd.ExecuteReader()
 
         While rdr.Read()
@@ -324,6 +337,7 @@ Module ModEmployees
 
         If IncludeLineItems Then
             delCmd.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" + FieldType + "'"
+            rdr.Close()
             rdr = delCmd.ExecuteReader()
 
             While rdr.Read()
@@ -385,8 +399,8 @@ Module ModEmployees
 
         ResponseList = rsQBPSetResponse.ResponseList
         Response = ResponseList.GetAt(0)
-        ' Any nonzero status skips the loop. Finalizing still runs, so ExportResults ends up
-        ' rebuilt but empty.
+        ' An error status ends the run with its message. Any other nonzero status skips the loop.
+        ' Finalizing still runs, so ExportResults ends up rebuilt but empty.
         If Response.StatusCode = 0 Then
 
             rstype = Response.Type
@@ -711,6 +725,8 @@ Module ModEmployees
                     Next
                 End If
             End If
+        ElseIf Response.StatusSeverity = "Error" Then
+            Throw New Exception(Response.StatusMessage)
         End If
 
         ' On cancellation nothing is inserted. The tables keep their rebuilt columns but have no
@@ -810,6 +826,7 @@ Module ModEmployees
             ' Excluded fields are dropped only after the insert. They still have to exist up to
             ' this point, because every record assigns them by name.
             delCmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" + FieldType + "' AND IsIncluded = 'False'"
+            rdr.Close()
             rdr = delCmd.ExecuteReader()
             While rdr.Read()
                 If rdr(0) IsNot DBNull.Value Then

@@ -91,6 +91,9 @@ Module ModEstimates
             My.Settings.Save()
             Try
                 SessMgr.EndSession()
+            Catch eClose As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch eClose As Exception
             End Try
@@ -115,6 +118,11 @@ Module ModEstimates
         End If
         If isSQLConFailure = True Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch eClose As Exception
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbNewLine & vbNewLine & "Details: " & conFailMsg, "IxbeBex Info", buttons:=MessageBoxButtons.OK, icon:=MessageBoxIcon.Information)
             Start.ExportCancelled()
         End If
@@ -161,14 +169,15 @@ Module ModEstimates
     End Sub
 
     ''' <summary>
-    ''' Cleanup runs before any message or form call in both branches. After an error, neither
-    ''' ExportComplete nor ExportCancelled is called; only the error text is shown. Cancellation is
-    ''' read from IsSyncCancelled, because OnWork never sets e.Cancel.
+    ''' Cleanup runs before any message or form call in both branches. After an error, the error
+    ''' text is shown and ExportCancelled is called. Cancellation is read from IsSyncCancelled,
+    ''' because OnWork never sets e.Cancel.
     ''' </summary>
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
         If Not e.Error Is Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
             Exit Sub
         Else
             DisposeBW()
@@ -223,6 +232,7 @@ Module ModEstimates
             End If
         End While
 
+        oDataReader.Close()
         thread_cmd.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
         oDataReader = thread_cmd.ExecuteReader()
         While oDataReader.Read
@@ -235,6 +245,7 @@ Module ModEstimates
         End While
 
         ' Emptied after the columns are re-added, so every run starts with no rows.
+        oDataReader.Close()
         thread_cmd.CommandText = "DELETE From ExportResults"
         thread_cmd.ExecuteNonQuery()
 
@@ -252,6 +263,7 @@ Module ModEstimates
                 End If
             End While
 
+            oDataReader.Close()
             thread_cmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
             oDataReader = thread_cmd.ExecuteReader()
             While oDataReader.Read
@@ -261,6 +273,7 @@ Module ModEstimates
                 End If
             End While
 
+            oDataReader.Close()
             thread_cmd.CommandText = "DELETE From LineItemResults"
             thread_cmd.ExecuteNonQuery()
         End If
@@ -321,6 +334,7 @@ Module ModEstimates
             ' throws.
             thread_ds.Tables("temp").Columns.Add(oDataReader.Item(0).ToString)
         End While
+        oDataReader.Close()
 
         If IncludeLineItems = True Then
             thread_cmd.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
@@ -330,6 +344,7 @@ Module ModEstimates
                 ' here, or the assignment throws.
                 thread_ds.Tables("tempLI").Columns.Add(oDataReader.Item(0).ToString)
             End While
+            oDataReader.Close()
         End If
 
 
@@ -401,9 +416,9 @@ Module ModEstimates
         qbResponseStr = SessMgr.DoRequests(msgSetRq)
         qbResponseList = qbResponseStr.ResponseList
         qbResponse = qbResponseList.GetAt(0)
-        ' On a non-zero status, no estimates are read. The tables were already rebuilt and emptied
-        ' above, and IsSyncCancelled stays False, so the run still finishes through ExportComplete
-        ' with empty results.
+        ' An error status ends the run with its message. On any other non-zero status, no estimates
+        ' are read. The tables were already rebuilt and emptied above, and IsSyncCancelled stays
+        ' False, so the run still finishes through ExportComplete with empty results.
         If qbResponse.StatusCode = 0 Then
             qbResponseType = qbResponse.Type
             If qbResponseType.GetValue = ENResponseType.rtEstimateQueryRs Then
@@ -751,6 +766,8 @@ Module ModEstimates
                 End If
             End If
 
+        ElseIf qbResponse.StatusSeverity = "Error" Then
+            Throw New Exception(qbResponse.StatusMessage)
         End If
 
         ' On cancel, nothing is inserted. The result tables were already cleared at the start, so

@@ -87,6 +87,9 @@ Module ModFixedAssets
             ' message is kept in conFailMsg.
             Try
                 SessMgr.EndSession()
+            Catch exc As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch exc As Exception
                 'Stub
@@ -110,6 +113,11 @@ Module ModFixedAssets
 
         If isSQLConFailure = True Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch exc As Exception
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbCrLf & vbCrLf & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
         End If
@@ -166,8 +174,8 @@ Module ModFixedAssets
 
 
     ''' <summary>
-    ''' DisposeBW runs before the form is told of the outcome. On error only the message is shown,
-    ''' and neither ExportComplete nor ExportCancelled is called.
+    ''' DisposeBW runs before the form is told of the outcome. On error the message is shown,
+    ''' and then ExportCancelled is called.
     ''' </summary>
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
 
@@ -175,6 +183,7 @@ Module ModFixedAssets
             'Clean Up Code Goes Here
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString())
+            Start.ExportCancelled()
         Else
             'Post Sync Code Goes Here
             DisposeBW()
@@ -226,6 +235,7 @@ Module ModFixedAssets
                 End If
             End If
         End While
+        sql_reader_getResultsTable.Close()
         sql_str_getResultsTable.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
         sql_reader_getResultsTable = sql_str_getResultsTable.ExecuteReader
 
@@ -235,6 +245,7 @@ Module ModFixedAssets
                 sql_str_getResultsTable.ExecuteNonQuery()
             End If
         End While
+        sql_reader_getResultsTable.Close()
 
         ' Clears rows left by an earlier export.
         sql_str_getResultsTable.CommandText = "DELETE From ExportResults"
@@ -254,6 +265,7 @@ Module ModFixedAssets
                     End If
                 End If
             End While
+            sql_reader_getResultsTable.Close()
 
             sql_str_getResultsTable.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" + FieldType + "'"
             sql_reader_getResultsTable = sql_str_getResultsTable.ExecuteReader
@@ -264,6 +276,7 @@ Module ModFixedAssets
                     sql_str_getResultsTable.ExecuteNonQuery()
                 End If
             End While
+            sql_reader_getResultsTable.Close()
 
             sql_str_getResultsTable.CommandText = "DELETE From LineItemResults"
             sql_str_getResultsTable.ExecuteNonQuery()
@@ -358,6 +371,7 @@ Module ModFixedAssets
         While reader_getFields.Read
             dataSet.Tables("temp").Columns.Add(reader_getFields.Item(0).ToString)
         End While
+        reader_getFields.Close()
 
         If IncludeLineItems = True Then
             sql_str_getResultsTable.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
@@ -365,6 +379,7 @@ Module ModFixedAssets
             While reader_getFields.Read
                 dataSet.Tables("tempLI").Columns.Add(reader_getFields.Item(0).ToString)
             End While
+            reader_getFields.Close()
         End If
 
         ListID = Nothing
@@ -623,6 +638,8 @@ Module ModFixedAssets
                     '*** End of Enumerate itemFixedAssetI
                 End If
             End If
+        ElseIf responseItem.StatusSeverity = "Error" Then
+            Throw New Exception(responseItem.StatusMessage)
         End If
 
         If IsSyncCancelled = False Then

@@ -86,6 +86,9 @@ Module ModInventoryAssemblies
             ' The session may never have begun, so errors during cleanup are ignored.
             Try
                 SessMgr.EndSession()
+            Catch ex2 As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
 
             Catch ex2 As Exception
@@ -99,6 +102,11 @@ Module ModInventoryAssemblies
             Catch ex As Exception
                 conFailMsg = ex.Message.ToString
                 isSQLConFailure = True
+                Try
+                    SessMgr.EndSession()
+                    SessMgr.CloseConnection()
+                Catch ex2 As Exception
+                End Try
             End Try
         End If
 
@@ -163,13 +171,14 @@ Module ModInventoryAssemblies
 #Region "Backgroundworker Task Culmination Functions and Handlers"
 
     ''' <summary>
-    ''' Runs after OnWork ends. When an error occurred it shows only the message and calls neither
-    ''' ExportComplete nor ExportCancelled.
+    ''' Runs after OnWork ends. When an error occurred it shows the message and calls
+    ''' ExportCancelled.
     ''' </summary>
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         If e.Error IsNot Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString())
+            Start.ExportCancelled()
         Else
             DisposeBW()
             If IsSyncCancelled = False Then
@@ -214,6 +223,7 @@ Module ModInventoryAssemblies
             End If
         End While
 
+        reader2.Close()
         sqlCmd.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
         reader2 = sqlCmd.ExecuteReader()
 
@@ -225,6 +235,7 @@ Module ModInventoryAssemblies
         End While
         ' Rows from the previous export are removed before anything is fetched. A cancelled or
         ' empty run therefore leaves the table empty, not stale.
+        reader2.Close()
         sqlCmd.CommandText = "DELETE From ExportResults"
         sqlCmd.ExecuteNonQuery()
 
@@ -243,6 +254,7 @@ Module ModInventoryAssemblies
 
             ' Line item definitions are keyed by RecordType in LineItemFields, while Fields uses
             ' FieldType; both take the same FieldType value.
+            reader2.Close()
             sqlCmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
             reader2 = sqlCmd.ExecuteReader()
 
@@ -252,6 +264,7 @@ Module ModInventoryAssemblies
                     sqlCmd.ExecuteNonQuery()
                 End If
             End While
+            reader2.Close()
             sqlCmd.CommandText = "DELETE From LineItemResults"
             sqlCmd.ExecuteNonQuery()
         End If
@@ -318,6 +331,7 @@ Module ModInventoryAssemblies
         While reader2.Read
             dtSet.Tables.Item("temp").Columns.Add(reader2.Item(0).ToString)
         End While
+        reader2.Close()
 
         If IncludeLineItems = True Then
             sqlCmd.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
@@ -325,6 +339,7 @@ Module ModInventoryAssemblies
             While reader2.Read
                 dtSet.Tables.Item("tempLI").Columns.Add(reader2.Item(0).ToString)
             End While
+            reader2.Close()
         End If
 
         CurrentInvID = Nothing
@@ -623,6 +638,8 @@ Module ModInventoryAssemblies
                     Next
                 End If
             End If
+        ElseIf resXML.StatusSeverity = "Error" Then
+            Throw New Exception(resXML.StatusMessage)
         End If
 #End Region
 

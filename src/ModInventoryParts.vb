@@ -85,6 +85,9 @@ Module ModInventoryParts
             ' The session may be partly open after a failure here, so teardown errors are ignored.
             Try
                 SessMgr.EndSession()
+            Catch ex2 As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch ex2 As Exception
                 ' do nothing, we are only disconnecting here because something went wrong when connecting a moment ago
@@ -111,6 +114,12 @@ Module ModInventoryParts
 
         If isSQLConFailure = True Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch ex2 As Exception
+                ' do nothing, the session is only ended here because the data file could not be opened
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbCrLf & vbCrLf & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
         End If
@@ -167,6 +176,7 @@ Module ModInventoryParts
         If Not (e.Error Is Nothing) Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             If IsSyncCancelled = False Then Start.ExportComplete()
@@ -212,6 +222,7 @@ Module ModInventoryParts
 
         '-- Rebuild ExportResults target table
 
+        rdr.Close()
         cmd1.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
 
         rdr = cmd1.ExecuteReader
@@ -233,6 +244,7 @@ Module ModInventoryParts
 
         If IncludeLineItems = True Then
             '-- establish LineItemResults target columns
+            rdr.Close()
             cmd1.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
 
             rdr = cmd1.ExecuteReader
@@ -247,6 +259,7 @@ Module ModInventoryParts
             Loop
 
             '-- Rebuild LineItemResults target table
+            rdr.Close()
             cmd1.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
 
             rdr = cmd1.ExecuteReader
@@ -316,6 +329,7 @@ Module ModInventoryParts
         ' temp gets exactly the Fields names for this FieldType. Every name assigned from 437 to
         ' 460 must be among them, or the DataRow indexer throws and the worker ends with that
         ' error shown in OnWorkComplete.
+        rdr.Close()
         cmd1.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "'"
         rdr = cmd1.ExecuteReader
 
@@ -324,6 +338,7 @@ Module ModInventoryParts
         Loop
 
         If IncludeLineItems = True Then
+            rdr.Close()
             cmd1.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
             rdr = cmd1.ExecuteReader
             Do While rdr.Read
@@ -381,8 +396,9 @@ Module ModInventoryParts
 
 #Region "MFG"
 
-        ' Any non-zero status skips every record. Finalization still runs, leaving ExportResults
-        ' with its rebuilt columns and no rows.
+        ' An error status ends the run with its message. Any other non-zero status skips every
+        ' record. Finalization still runs, leaving ExportResults with its rebuilt columns and no
+        ' rows.
         If OneResponse.StatusCode = 0 Then 'Verify response not cancellation request
 
             '------------------------------------------------------------------------------------------------------------------------'
@@ -575,6 +591,8 @@ Module ModInventoryParts
                 End If
             End If
 
+        ElseIf OneResponse.StatusSeverity = "Error" Then
+            Throw New Exception(OneResponse.StatusMessage)
         End If
 #End Region
 
@@ -692,6 +710,7 @@ Module ModInventoryParts
 
             ' Excluded fields are still fetched and inserted, then their columns are dropped
             ' afterwards. IsIncluded is compared as the text 'False'.
+            rdr.Close()
             cmd1.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'"  'only specify is negated selection, handle rest by default
             rdr = cmd1.ExecuteReader
 

@@ -86,6 +86,9 @@ Module ModInvoices
             My.Settings.Save()
             Try
                 SessMgr.EndSession()
+            Catch ex2 As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch ex2 As Exception
             End Try
@@ -114,6 +117,14 @@ Module ModInvoices
 
         If isSQLConFailure = True Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+            Catch ex As Exception
+            End Try
+            Try
+                SessMgr.CloseConnection()
+            Catch ex As Exception
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbNewLine & vbNewLine & _
                             "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
@@ -165,11 +176,11 @@ Module ModInvoices
 
     'SUB: Occurs when the backgroundworker process completes work
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
-        ' On an unhandled error in OnWork only the message is shown. Neither ExportComplete nor
-        ' ExportCancelled is called.
+        ' On an unhandled error in OnWork the message is shown and ExportCancelled is called.
         If e.Error IsNot Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             ' IsSyncCancelled is set only by the worker loop, so an abort that arrives after the
@@ -217,6 +228,7 @@ Module ModInvoices
             End If
         Loop
         cmd.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
+        reader.Close()
         reader = cmd.ExecuteReader
         Do While reader.Read
             If reader.Item(0) IsNot DBNull.Value Then
@@ -234,6 +246,7 @@ Module ModInvoices
 
         If IncludeLineItems = True Then
             cmd.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
+            reader.Close()
             reader = cmd.ExecuteReader
             Do While reader.Read
                 If reader.Item(0) IsNot DBNull.Value Then
@@ -244,6 +257,7 @@ Module ModInvoices
                 End If
             Loop
             cmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
+            reader.Close()
             reader = cmd.ExecuteReader
             Do While reader.Read
                 If reader.Item(0) IsNot DBNull.Value Then
@@ -300,6 +314,7 @@ Module ModInvoices
 
         'Add shared and custom columns
         cmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "'"
+        reader.Close()
         reader = cmd.ExecuteReader
         Do While reader.Read
             dSet.Tables("temp").Columns.Add(reader.Item(0).ToString)
@@ -308,6 +323,7 @@ Module ModInvoices
             ' Likewise ParentQBID through Custom2 must exist in LineItemFields for this RecordType
             ' when line items are included.
             cmd.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
+            reader.Close()
             reader = cmd.ExecuteReader
             Do While reader.Read
                 dSet.Tables("tempLI").Columns.Add(reader.Item(0).ToString)
@@ -391,8 +407,8 @@ Module ModInvoices
         ' creates a fresh msgSetRq for each export.
         response = responseList.GetAt(0)
 
-        ' Only status 0 is processed. Any other status writes no rows, yet the export still
-        ' finishes through the normal completion path.
+        ' Only status 0 is processed. An error status ends the export with its message; any other
+        ' status writes no rows, yet the export still finishes through the normal completion path.
         If response.StatusCode = 0 Then
             responseType = response.Type
             If responseType.GetValue = ENResponseType.rtInvoiceQueryRs Then
@@ -784,6 +800,8 @@ Module ModInvoices
                     Next
                 End If
             End If
+        ElseIf response.StatusSeverity = "Error" Then
+            Throw New Exception(response.StatusMessage)
         End If
 
         If IsSyncCancelled = False Then
@@ -885,6 +903,7 @@ Module ModInvoices
 
             'Strip out excluded fields from this particular export
             cmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'"
+            reader.Close()
             reader = cmd.ExecuteReader
             Do While reader.Read
                 If reader.Item(0) IsNot DBNull.Value Then

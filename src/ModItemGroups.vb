@@ -85,6 +85,9 @@ Module ModItemGroups
             ' the original message is kept.
             Try
                 SessMgr.EndSession()
+            Catch exx As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch exx As Exception
 
@@ -119,6 +122,12 @@ Module ModItemGroups
         If isSQLConFailure = True Then
 
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch exx As Exception
+
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbCrLf & vbCrLf & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
 
@@ -177,12 +186,12 @@ Module ModItemGroups
     End Sub
 
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
-        ' On an error only the message is shown, and neither ExportComplete nor ExportCancelled is
-        ' called.
+        ' On an error the message is shown and the export is reported as cancelled.
         If Not (e.Error Is Nothing) Then
             DisposeBW()
             Dim errMsg As String = e.Error.Message.ToString
             MessageBox.Show(errMsg)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             If IsSyncCancelled = False Then
@@ -231,6 +240,7 @@ Module ModItemGroups
         Loop
 
 
+        reader.Close()
         DeleteCommand.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
 
         reader = DeleteCommand.ExecuteReader()
@@ -246,6 +256,7 @@ Module ModItemGroups
 
         ' Clears the rows that the kept RowID column would otherwise still hold from an earlier
         ' run.
+        reader.Close()
         DeleteCommand.CommandText = "DELETE From ExportResults"
         DeleteCommand.ExecuteNonQuery()
 
@@ -265,6 +276,7 @@ Module ModItemGroups
             Loop
 
             ' LineItemFields filters on RecordType, while Fields uses FieldType.
+            reader.Close()
             DeleteCommand.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
 
             reader = DeleteCommand.ExecuteReader()
@@ -276,6 +288,7 @@ Module ModItemGroups
                 End If
             Loop
 
+            reader.Close()
             DeleteCommand.CommandText = "DELETE From LineItemResults"
             DeleteCommand.ExecuteNonQuery()
 
@@ -318,6 +331,7 @@ Module ModItemGroups
         Do While reader.Read
             MyDataSet.Tables("temp").Columns.Add(reader(0).ToString)
         Loop
+        reader.Close()
 
 
         If IncludeLineItems = True Then
@@ -327,6 +341,7 @@ Module ModItemGroups
             Do While reader.Read
                 MyDataSet.Tables("tempLI").Columns.Add(reader(0).ToString)
             Loop
+            reader.Close()
         End If
 
 
@@ -345,8 +360,8 @@ Module ModItemGroups
         resp = SessMgr.DoRequests(msgSetRq)
         respList = resp.ResponseList
         response = respList.GetAt(0)
-        ' Only the first response is examined. A nonzero status skips the loop, but finalization
-        ' still runs and leaves both tables with no rows.
+        ' Only the first response is examined. An error status ends the export with its message; any
+        ' other nonzero status skips the loop, and finalization leaves both tables with no rows.
         If response.StatusCode = 0 Then
             type = response.Type
             If type.GetValue() = ENResponseType.rtItemGroupQueryRs Then
@@ -560,6 +575,8 @@ Module ModItemGroups
                     Next
                 End If
             End If
+        ElseIf response.StatusSeverity = "Error" Then
+            Throw New Exception(response.StatusMessage)
         End If
 
         If IsSyncCancelled = False Then

@@ -121,6 +121,9 @@ Module ModItemReceipts
             ' ignored.
             Try
                 SessMgr.EndSession()
+            Catch e As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch e As Exception
             End Try
@@ -151,6 +154,11 @@ Module ModItemReceipts
 
         If isSQLConFailure = True Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch e As Exception
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbNewLine & vbNewLine & _
                             "Details: " & conFailMsg, _
                             "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -204,13 +212,14 @@ Module ModItemReceipts
     End Sub 'AbortBW
 
     ''' <summary>
-    ''' Connections are released before the form is told the outcome. When OnWork threw, only the
-    ''' error text is shown; neither ExportComplete nor ExportCancelled is called.
+    ''' Connections are released before the form is told the outcome. When OnWork threw, the
+    ''' error text is shown and ExportCancelled is called.
     ''' </summary>
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         If Not e.Error Is Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             If IsSyncCancelled = False Then Start.ExportComplete()
@@ -268,6 +277,7 @@ Module ModItemReceipts
 #Region "Assemble field names into table"
 
         'Now assemble the list of fields that are supposed to be exported (* CONFIGURED BY USER IN IXBEBEX/UTILITIES/FIELDS *) selected for inclusion
+        reader.Close()
         cmd.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
 
         'Use a second loop to add the fields from the "fields" table to the "export results" table. 
@@ -299,6 +309,7 @@ Module ModItemReceipts
         If IncludeLineItems = True Then
             ' LineItemResults is rebuilt only when line items are requested. Otherwise it keeps
             ' the previous run's columns and rows.
+            reader.Close()
             cmd.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
 
             'Execute a SQLreader to create a file listing result columns from the table
@@ -316,6 +327,7 @@ Module ModItemReceipts
             End While
 
             'Now assemble the list of fields that are supposed to be exported (* CONFIGURED BY USER IN IXBEBEX/UTILITIES/FIELDS *) selected for inclusion
+            reader.Close()
             cmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
 
             'Use a second loop to add the fields from the "fields" table to the "line item results" table. 
@@ -394,6 +406,7 @@ Module ModItemReceipts
         Dim dLI As DataRow = Nothing
 
         'Now assemble the list of fields that are supposed to be exported (* CONFIGURED BY USER IN IXBEBEX/UTILITIES/FIELDS *)selected for inclusion
+        reader.Close()
         cmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "'"
 
         reader = cmd.ExecuteReader
@@ -408,6 +421,7 @@ Module ModItemReceipts
         'Loop through LineItem detail and assemble Columns
         If IncludeLineItems = True Then
             'Now assemble the list of fields that are supposed to be exported (* CONFIGURED BY USER IN IXBEBEX/UTILITIES/FIELDS *)selected for inclusion
+            reader.Close()
             cmd.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
             reader = cmd.ExecuteReader
 
@@ -461,9 +475,9 @@ Module ModItemReceipts
             'Retrieve the response interface
             response = RSList.GetAt(0)
 
-            ' The request set holds one query, so the response list has one entry. Any nonzero
-            ' status code, a warning included, leaves both tables empty, and the run still ends as
-            ' complete.
+            ' The request set holds one query, so the response list has one entry. An error status
+            ' ends the run with its message. Any other nonzero status code, a warning included,
+            ' leaves both tables empty, and the run still ends as complete.
             Dim responseStatusCode As Integer = 0
             Dim percentComplete As Double = Nothing
             Dim userState As String = Nothing
@@ -826,6 +840,8 @@ Module ModItemReceipts
                         Next count
                     End If
                 End If
+            ElseIf response.StatusSeverity = "Error" Then
+                Throw New Exception(response.StatusMessage)
             End If
 #End Region 'response status check
 
@@ -962,6 +978,7 @@ Module ModItemReceipts
 
 
                 'Set up a loop to clean up the ExportResults table by deleting any columns which are NOT selected as EXPORTABLE FIELDS
+                reader.Close()
                 cmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'"
                 'Use a second loop condition to check the "fields" table for items not selected for export. 
                 reader = cmd.ExecuteReader

@@ -84,6 +84,10 @@ Module ModJobTypes
             ' those errors are ignored here.
             Try
                 SessMgr.EndSession()
+            Catch exC As Exception
+
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch exC As Exception
 
@@ -106,6 +110,16 @@ Module ModJobTypes
         End If
         If isSQLConFailure = True Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+            Catch exC As Exception
+
+            End Try
+            Try
+                SessMgr.CloseConnection()
+            Catch exC As Exception
+
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbCrLf & vbCrLf & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
         End If
@@ -152,6 +166,7 @@ Module ModJobTypes
         If Not e.Error Is Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             If IsSyncCancelled = False Then
@@ -200,6 +215,7 @@ Module ModJobTypes
                 thread_command.ExecuteNonQuery()
             End If
         End While
+        thread_dr.Close()
         thread_command.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
         thread_dr = thread_command.ExecuteReader
         While thread_dr.Read
@@ -211,6 +227,7 @@ Module ModJobTypes
                 thread_command.ExecuteNonQuery()
             End If
         End While
+        thread_dr.Close()
         ' Results from the previous export are cleared before this run's rows are inserted.
         thread_command.CommandText = "DELETE From ExportResults"
         thread_command.ExecuteNonQuery()
@@ -225,6 +242,7 @@ Module ModJobTypes
                     thread_command.ExecuteNonQuery()
                 End If
             End While
+            thread_dr.Close()
             thread_command.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
             thread_dr = thread_command.ExecuteReader
             While thread_dr.Read
@@ -233,6 +251,7 @@ Module ModJobTypes
                     thread_command.ExecuteNonQuery()
                 End If
             End While
+            thread_dr.Close()
             thread_command.CommandText = "DELETE From LineItemResults"
             thread_command.ExecuteNonQuery()
 
@@ -276,12 +295,14 @@ Module ModJobTypes
             ' DataRow throws.
             DataTemp.Tables("temp").Columns.Add(thread_dr(0).ToString)
         End While
+        thread_dr.Close()
         If IncludeLineItems = True Then
             thread_command.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
             thread_dr = thread_command.ExecuteReader
             While thread_dr.Read
                 DataTemp.Tables("tempLI").Columns.Add(thread_dr(0).ToString)
             End While
+            thread_dr.Close()
         End If
         A_QuickbooksID = Nothing
         A_IsActive = Nothing
@@ -295,8 +316,8 @@ Module ModJobTypes
         queryRs = SessMgr.DoRequests(msgSetRq)
         responseList = queryRs.ResponseList
         response = responseList.GetAt(0)
-        ' A nonzero status skips the loop. The export then continues with an empty table and still
-        ' reports completion.
+        ' An error status ends the export with its message. Any other nonzero status skips the loop.
+        ' The export then continues with an empty table and still reports completion.
         If response.StatusCode = 0 Then     'Successful Response is returned
             responseType = response.Type
             If responseType.GetValue = QBFC10.ENResponseType.rtJobTypeQueryRs Then
@@ -357,6 +378,8 @@ Module ModJobTypes
                     Next
                 End If
             End If
+        ElseIf response.StatusSeverity = "Error" Then
+            Throw New Exception(response.StatusMessage)
         End If
         'Perform string sanitization (remove commas, apostraphes)
         ''' <summary>
@@ -464,8 +487,8 @@ Module ModJobTypes
         End If
 #Region "Cleanup"
         thread_command.Dispose()
-        ' thread_dr refers only to the last reader opened. The earlier readers were replaced
-        ' without being disposed here.
+        ' thread_dr refers only to the last reader opened. The earlier readers were closed
+        ' after their loops.
         thread_dr.Dispose()
         DataTemp.Tables.Clear()
         DataTemp.Dispose()

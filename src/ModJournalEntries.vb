@@ -88,6 +88,10 @@ Module ModJournalEntries
 
             Try
                 SessMgr.EndSession()
+            Catch
+            End Try
+
+            Try
                 SessMgr.CloseConnection()
             Catch
             End Try
@@ -113,6 +117,14 @@ Module ModJournalEntries
         If isSQLConFailure = True Then
             isInitializing = False
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbCrLf & vbCrLf & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Try
+                SessMgr.EndSession()
+            Catch
+            End Try
+            Try
+                SessMgr.CloseConnection()
+            Catch
+            End Try
             Start.ExportCancelled()
         End If
 
@@ -162,6 +174,7 @@ Module ModJournalEntries
 
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString())
+            Start.ExportCancelled()
 
         Else
 
@@ -222,6 +235,7 @@ Module ModJournalEntries
             End If
 
         End While
+        DropColumnReader.Close()
 
         ' Now, within the ExportResults table, add a column which corresponds to the field data
         ' which needs to be captured from Quickbooks
@@ -242,6 +256,7 @@ Module ModJournalEntries
             End If
 
         End While
+        fieldCollectionReader.Close()
 
         '------------------------------------------------------------------------------
         ' Delete all existing rows in both the ExportResults table in preparation for 
@@ -277,6 +292,7 @@ Module ModJournalEntries
                 End If
 
             End While
+            DropColumnReader.Close()
 
             ' Now, within the LineItemResults table, add a column which corresponds to the field data
             ' which needs to be captured from Quickbooks
@@ -297,6 +313,7 @@ Module ModJournalEntries
                 End If
 
             End While
+            fieldCollectionReader.Close()
 
             '------------------------------------------------------------------------------
             ' Delete all existing rows in both the LineItemResults table in preparation for 
@@ -383,6 +400,7 @@ Module ModJournalEntries
         While fieldCollectionReader.Read()
             temp.Tables("temp").Columns.Add(fieldCollectionReader(0).ToString)
         End While
+        fieldCollectionReader.Close()
 
 
         If IncludeLineItems = True Then
@@ -393,6 +411,7 @@ Module ModJournalEntries
             While fieldCollectionReader.Read()
                 temp.Tables("tempLI").Columns.Add(fieldCollectionReader(0).ToString)
             End While
+            fieldCollectionReader.Close()
 
         End If
 
@@ -704,6 +723,8 @@ Module ModJournalEntries
                     Next
                 End If
             End If
+        ElseIf response.StatusSeverity = "Error" Then
+            Throw New Exception(response.StatusMessage)
         End If
 
 

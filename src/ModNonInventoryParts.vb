@@ -66,6 +66,9 @@ Module ModNonInventoryParts
             ' own errors are swallowed because the failure is already recorded.
             Try
                 SessMgr.EndSession()
+            Catch ex2 As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch ex2 As Exception
                 'ignore exception for now as we don't care if it goes through or not
@@ -93,6 +96,11 @@ Module ModNonInventoryParts
         End If
         If isSQLConFailure Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch ex2 As Exception
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbNewLine & vbNewLine & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
         End If
@@ -145,13 +153,13 @@ Module ModNonInventoryParts
     End Sub
 
     ''' <summary>
-    ''' On a worker error only the message is shown. Neither ExportComplete nor ExportCancelled is
-    ''' called on the form.
+    ''' On a worker error the message is shown and ExportCancelled is called on the form.
     ''' </summary>
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         If (e.Error IsNot Nothing) Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString())
+            Start.ExportCancelled()
         Else
             DisposeBW()
             If Not IsSyncCancelled Then Start.ExportComplete()
@@ -198,6 +206,7 @@ Module ModNonInventoryParts
                 End If
             End If
         End While
+        rdr.Close()
         cmd_Get.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
         rdr = cmd_Get.ExecuteReader()
         While rdr.Read()
@@ -208,6 +217,7 @@ Module ModNonInventoryParts
                 cmd_Get.ExecuteNonQuery()
             End If
         End While
+        rdr.Close()
         ' Old rows are removed before the query runs, so a cancelled or failed export leaves
         ' ExportResults empty rather than holding the previous results.
         cmd_Get.CommandText = "DELETE From ExportResults"
@@ -225,6 +235,7 @@ Module ModNonInventoryParts
                     End If
                 End If
             End While
+            rdr.Close()
             cmd_Get.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
 
             rdr = cmd_Get.ExecuteReader()
@@ -234,6 +245,7 @@ Module ModNonInventoryParts
                     cmd_Get.ExecuteNonQuery()
                 End If
             End While
+            rdr.Close()
             cmd_Get.CommandText = "DELETE From LineItemResults"
             cmd_Get.ExecuteNonQuery()
         End If
@@ -299,6 +311,7 @@ Module ModNonInventoryParts
         While rdr.Read()
             tempDS.Tables("temp").Columns.Add(rdr(0).ToString)
         End While
+        rdr.Close()
 
         If IncludeLineItems Then
             cmd_Get.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
@@ -306,6 +319,7 @@ Module ModNonInventoryParts
             While rdr.Read()
                 tempDS.Tables("tempLI").Columns.Add(rdr(0).ToString)
             End While
+            rdr.Close()
         End If
 
         listID = Nothing
@@ -571,6 +585,8 @@ Module ModNonInventoryParts
                     Next
                 End If
             End If
+        ElseIf responseNode.StatusSeverity = "Error" Then
+            Throw New Exception(responseNode.StatusMessage)
         End If
 
         If Not IsSyncCancelled Then

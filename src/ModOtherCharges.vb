@@ -64,6 +64,9 @@ Module ModOtherCharges
             ' such errors are ignored.
             Try
                 SessMgr.EndSession()
+            Catch exx As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch exx As Exception
             End Try
@@ -76,6 +79,11 @@ Module ModOtherCharges
             Catch ex As Exception
                 conFailMsg = ex.Message.ToString
                 isSQLConFailure = True
+                Try
+                    SessMgr.EndSession()
+                    SessMgr.CloseConnection()
+                Catch exx As Exception
+                End Try
             End Try
         End If
         If isQBConFailure = True Then
@@ -132,6 +140,7 @@ Module ModOtherCharges
             ' session and the data file are closed by the time the form reacts.
             DisposeBW()
             System.Windows.Forms.MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             ' Start receives exactly one of ExportComplete or ExportCancelled, depending on
@@ -175,6 +184,7 @@ Module ModOtherCharges
                 End If
             End If
         End While
+        cntr1.Close()
         thread_cmd1.CommandText = ("SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'")
         cntr1 = thread_cmd1.ExecuteReader
         While cntr1.Read
@@ -187,6 +197,7 @@ Module ModOtherCharges
                 thread_cmd1.ExecuteNonQuery()
             End If
         End While
+        cntr1.Close()
         ' Rows are cleared after the columns are reshaped, so each export starts from an empty
         ' table.
         thread_cmd1.CommandText = ("DELETE From ExportResults")
@@ -205,6 +216,7 @@ Module ModOtherCharges
                     End If
                 End If
             End While
+            cntr1.Close()
             thread_cmd1.CommandText = ("SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'")
             cntr1 = thread_cmd1.ExecuteReader
             While cntr1.Read
@@ -215,6 +227,7 @@ Module ModOtherCharges
                     thread_cmd1.ExecuteNonQuery()
                 End If
             End While
+            cntr1.Close()
             thread_cmd1.CommandText = ("DELETE From LineItemResults")
             thread_cmd1.ExecuteNonQuery()
         End If
@@ -278,12 +291,14 @@ Module ModOtherCharges
             ' Columns added by name only are String-typed, so every value is held as text.
             Temp_DT.Tables("temp").Columns.Add(cntr(0).ToString)
         End While
+        cntr.Close()
         If IncludeLineItems = True Then
             thread_cmd1.CommandText = ("SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'")
             cntr = thread_cmd1.ExecuteReader
             While cntr.Read
                 Temp_DT.Tables("tempLI").Columns.Add(cntr(0).ToString)
             End While
+            cntr.Close()
         End If
 
         QB_ListID = Nothing
@@ -315,7 +330,8 @@ Module ModOtherCharges
         ' The set holds the single query appended above, so its response is the first one.
         QBResponse = QBResponseList.GetAt(0)
 
-        ' A non-zero status adds no rows, and the run still ends as a completed export.
+        ' An error status ends the run with its message. Any other non-zero status adds no rows, and
+        ' the run still ends as a completed export.
         If QBResponse.StatusCode = 0 Then
             QBResponseType = QBResponse.Type
             If QBResponseType.GetValue = Interop.QBFC10.ENResponseType.rtItemOtherChargeQueryRs Then
@@ -601,6 +617,8 @@ Module ModOtherCharges
                     Next
                 End If
             End If
+        ElseIf QBResponse.StatusSeverity = "Error" Then
+            Throw New Exception(QBResponse.StatusMessage)
         End If
 
         If IsSyncCancelled = False Then
@@ -716,6 +734,7 @@ Module ModOtherCharges
                     thread_cmd1.ExecuteNonQuery()
                 End If
             End While
+            cntr.Close()
 
             worker.ReportProgress(100, "Status: Disconnecting from Quickbooks ...")
         Else

@@ -91,6 +91,9 @@ Module ModOtherNames
             ' conFailMsg keeps the original connection error.
             Try
                 SessMgr.EndSession()
+            Catch ex As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch ex As Exception
             End Try
@@ -103,6 +106,11 @@ Module ModOtherNames
             Catch exp As Exception 'Catch any and all exceptions and add them to the connection fail error string
                 conFailMsg = exp.Message.ToString
                 isSQLConFailure = True
+                Try
+                    SessMgr.EndSession()
+                    SessMgr.CloseConnection()
+                Catch ex As Exception
+                End Try
             End Try
         End If
         'Initialize background worker
@@ -160,7 +168,7 @@ Module ModOtherNames
         worker.CancelAsync()
     End Sub
     ''' <summary>
-    ''' On error, neither ExportComplete nor ExportCancelled is called; only the message is shown.
+    ''' On error, the message is shown and ExportCancelled is called.
     ''' In both paths the connections are released before Start is told anything.
     ''' </summary>
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
@@ -168,6 +176,7 @@ Module ModOtherNames
             DisposeBW()
             ' Handle an error.  
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else 'if worker completed without error
             DisposeBW()
             If IsSyncCancelled = False Then
@@ -223,6 +232,7 @@ skip_drop_no_error:
             End If
         End While
         'add export table fields
+        dr_exptbl_obj_fields_drop.Close()
         cmd_exptbl_fields_add.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
         dr_exptbl_obj_fields_drop = cmd_exptbl_fields_add.ExecuteReader
         While dr_exptbl_obj_fields_drop.Read
@@ -233,6 +243,7 @@ skip_drop_no_error:
                 cmd_exptbl_fields_add.ExecuteNonQuery()
             End If
         End While
+        dr_exptbl_obj_fields_drop.Close()
         'delete data that may have remained in export table from previous query
         cmd_exptbl_fields_add.CommandText = "DELETE From ExportResults"
         ' Runs after the schema rebuild so no rows from a previous export remain, even if this run
@@ -252,6 +263,7 @@ skip_drop_no_error:
 skip_LI_drop_no_error:
                 End If
             End While
+            dr_exptbl_obj_fields_drop.Close()
             ' add line item results table fields
             cmd_exptbl_fields_add.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
             dr_exptbl_obj_fields_drop = cmd_exptbl_fields_add.ExecuteReader
@@ -261,6 +273,7 @@ skip_LI_drop_no_error:
                     cmd_exptbl_fields_add.ExecuteNonQuery()
                 End If
             End While
+            dr_exptbl_obj_fields_drop.Close()
             'delete data that may have remained in line item results table from previous query
             cmd_exptbl_fields_add.CommandText = "DELETE From LineItemResults"
             cmd_exptbl_fields_add.ExecuteNonQuery()
@@ -301,12 +314,14 @@ skip_LI_drop_no_error:
         While dr_exptbl_obj_fields_drop.Read
             ds.Tables("temp").Columns.Add(dr_exptbl_obj_fields_drop(0).ToString)
         End While
+        dr_exptbl_obj_fields_drop.Close()
         If IncludeLineItems = True Then
             cmd_exptbl_fields_add.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
             dr_exptbl_obj_fields_drop = cmd_exptbl_fields_add.ExecuteReader
             While dr_exptbl_obj_fields_drop.Read
                 ds.Tables("tempLI").Columns.Add(dr_exptbl_obj_fields_drop(0).ToString)
             End While
+            dr_exptbl_obj_fields_drop.Close()
         End If
         '=========================================================================================================
         'declare the necessary field variables for the desired record type
@@ -342,8 +357,9 @@ skip_LI_drop_no_error:
         cur_OtherNameQueryRs = SessMgr.DoRequests(msgSetRq) 'submit request and store response
         cur_OtherNamesQueryRsList = cur_OtherNameQueryRs.ResponseList 'extract response list. Only one response should be in this list.
         cur_OtherNamesQueryRs = cur_OtherNamesQueryRsList.GetAt(0) 'we grab that one response and place it into var
-        ' A non-zero status or an unexpected response type skips straight to finalizing with zero
-        ' rows. ExportResults is left empty but still trimmed to its included columns.
+        ' An error status ends the run with its message. Any other non-zero status or an unexpected
+        ' response type skips straight to finalizing with zero rows. ExportResults is left empty but
+        ' still trimmed to its included columns.
         If cur_OtherNamesQueryRs.StatusCode = 0 Then 'if query was successful
             cur_OtherNameType = cur_OtherNamesQueryRs.Type
             ' Only a response of this type is read as an IOtherNameRetList.
@@ -515,6 +531,8 @@ skip_LI_drop_no_error:
                     Next RecordCounter
                 End If
             End If
+        ElseIf cur_OtherNamesQueryRs.StatusSeverity = "Error" Then
+            Throw New Exception(cur_OtherNamesQueryRs.StatusMessage)
         End If
         '========================================================================================
         ' Once the records are converted to dataset tables ds.Tables("temp") & ds.Tables("tempLI"),
@@ -641,8 +659,8 @@ skip_LI_drop_no_error:
             worker.ReportProgress(0, "Status: Export Cancelled ...")
         End If
 
-        ' The reader disposed here is the last one opened. Earlier readers were replaced without
-        ' being disposed.
+        ' The reader disposed here is the last one opened. Earlier readers were closed before
+        ' being replaced.
         cmd_exptbl_fields_add.Dispose()
         dr_exptbl_obj_fields_drop.Dispose()
         ds.Tables.Clear()

@@ -81,6 +81,9 @@ Module ModPaymentItems
             ' The session may never have opened, so errors from closing it are ignored.
             Try
                 SessMgr.EndSession()
+            Catch ex_ As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch ex_ As Exception
             End Try
@@ -108,6 +111,11 @@ Module ModPaymentItems
 
         If isSQLConFailure = True Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch ex_ As Exception
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbNewLine & vbNewLine & _
                              "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
@@ -156,13 +164,14 @@ Module ModPaymentItems
     End Sub
 
     ''' <summary>
-    ''' Resources are released on every path before the form is told. On error, neither
-    ''' ExportComplete nor ExportCancelled is called.
+    ''' Resources are released on every path before the form is told. On error, ExportCancelled
+    ''' is called after the message.
     ''' </summary>
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
         If e.Error IsNot Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             If IsSyncCancelled = False Then
@@ -209,6 +218,7 @@ Module ModPaymentItems
         End While
         ' add selected columns
         sqlCmd.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
+        myReader.Close()
         myReader = sqlCmd.ExecuteReader
         While myReader.Read()
             If myReader.Item(0) IsNot DBNull.Value Then
@@ -224,6 +234,7 @@ Module ModPaymentItems
         If IncludeLineItems = True Then
             'do the same (drop, re-add, empty) for linitem table
             sqlCmd.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
+            myReader.Close()
             myReader = sqlCmd.ExecuteReader()
             While myReader.Read()
                 If myReader.Item(0) IsNot DBNull.Value AndAlso myReader.Item(0).ToString <> "RowID" Then
@@ -234,6 +245,7 @@ Module ModPaymentItems
             End While
             ' add selected columns
             sqlCmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
+            myReader.Close()
             myReader = sqlCmd.ExecuteReader
             While myReader.Read()
                 If myReader.Item(0) IsNot DBNull.Value Then
@@ -278,12 +290,14 @@ Module ModPaymentItems
         Dim temprow As DataRow = Nothing
         Dim templirow As DataRow = Nothing
         sqlCmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "'"
+        myReader.Close()
         myReader = sqlCmd.ExecuteReader
         While myReader.Read()
             MasterDataSet.Tables("temp").Columns.Add(myReader.Item(0).ToString)
         End While
         If IncludeLineItems = True Then
             sqlCmd.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
+            myReader.Close()
             myReader = sqlCmd.ExecuteReader
             While myReader.Read()
                 MasterDataSet.Tables("tempLI").Columns.Add(myReader.Item(0).ToString)
@@ -304,8 +318,9 @@ Module ModPaymentItems
         responseList = responseMsg.ResponseList
         ' Only one request was appended, so only the first response is read.
         response = responseList.GetAt(0)
-        ' A non-zero status, another response type or an empty list leaves temp empty. The run
-        ' still finalizes and reports completion, leaving only the rebuilt, empty tables.
+        ' An error status ends the run with its message. Any other non-zero status, another response
+        ' type or an empty list leaves temp empty. The run still finalizes and reports completion,
+        ' leaving only the rebuilt, empty tables.
         If response.StatusCode = 0 Then
             responseType = response.Type
             If responseType.GetValue = 1080 Then
@@ -424,6 +439,8 @@ Module ModPaymentItems
                     Next
                 End If
             End If
+        ElseIf response.StatusSeverity = "Error" Then
+            Throw New Exception(response.StatusMessage)
         End If
 
         If IsSyncCancelled = False Then
@@ -512,6 +529,7 @@ Module ModPaymentItems
             End If
             ' Party time: Update fields not selected for inclusion
             sqlCmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'"
+            myReader.Close()
             myReader = sqlCmd.ExecuteReader
             While myReader.Read()
                 If myReader.Item(0) IsNot DBNull.Value Then

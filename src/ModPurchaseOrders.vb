@@ -102,6 +102,9 @@ Module ModPurchaseOrders
             ' The session may never have opened, so any failure during cleanup is ignored.
             Try
                 SessMgr.EndSession()
+            Catch
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch
             End Try
@@ -127,6 +130,11 @@ Module ModPurchaseOrders
 
         If isSQLConFailure = True Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbCrLf & vbCrLf & _
                             "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
@@ -178,11 +186,11 @@ Module ModPurchaseOrders
     End Sub
 
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
-        ' On an error the user sees only the message, and neither ExportComplete nor
-        ' ExportCancelled is called.
+        ' On an error the user sees the message, and ExportCancelled is called.
         If e.Error IsNot Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             If IsSyncCancelled = False Then
@@ -232,6 +240,7 @@ Module ModPurchaseOrders
                 thread_command.ExecuteNonQuery()
             End If
         End While
+        thread_reader.Close()
 
         'Once cleaned out, we re-add enabled fields
         thread_command.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
@@ -246,6 +255,7 @@ Module ModPurchaseOrders
 
             End If
         End While
+        thread_reader.Close()
 
         'Then we remove existing records
         thread_command.CommandText = "DELETE From ExportResults"
@@ -262,6 +272,7 @@ Module ModPurchaseOrders
                     thread_command.ExecuteNonQuery()
                 End If
             End While
+            thread_reader.Close()
 
             'Once cleaned out, we re-add enabled fields
             thread_command.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
@@ -273,6 +284,7 @@ Module ModPurchaseOrders
 
                 End If
             End While
+            thread_reader.Close()
 
             'Then we remove existing records
             thread_command.CommandText = "DELETE From LineItemResults"
@@ -328,6 +340,7 @@ Module ModPurchaseOrders
         While thread_reader.Read
             temp_set.Tables("temp").Columns.Add(thread_reader.Item(0).ToString)
         End While
+        thread_reader.Close()
 
         If IncludeLineItems = True Then
             ' The same rule applies to line items: LineItemFields must hold ParentQBID, ItemType,
@@ -337,6 +350,7 @@ Module ModPurchaseOrders
             While thread_reader.Read
                 temp_set.Tables("tempLI").Columns.Add(thread_reader.Item(0).ToString)
             End While
+            thread_reader.Close()
         End If
 
 
@@ -733,6 +747,8 @@ Module ModPurchaseOrders
                     Next
                 End If
             End If
+        ElseIf response.StatusSeverity = "Error" Then
+            Throw New Exception(response.StatusMessage)
         End If
 
         ' Inserts happen only when the export was not cancelled. Nothing reaches ExportResults or
@@ -861,7 +877,7 @@ Module ModPurchaseOrders
             worker.ReportProgress(0, "Status: Export Cancelled ...")
         End If
         ' The reader disposed here is the last one assigned. Readers opened earlier in this method
-        ' are replaced without being disposed.
+        ' are closed once their loops end.
         thread_command.Dispose()
         thread_reader.Dispose()
         temp_set.Tables.Clear()

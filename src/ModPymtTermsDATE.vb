@@ -100,6 +100,9 @@ Module ModPymtTermsDATE
             ' ending it are ignored.
             Try
                 SessMgr.EndSession()
+            Catch ex As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch ex As Exception
 
@@ -128,6 +131,12 @@ Module ModPymtTermsDATE
 
         If isSQLConFailure = True Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch ex As Exception
+
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbCrLf & vbCrLf & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
         End If
@@ -190,6 +199,7 @@ Module ModPymtTermsDATE
         If (e.Error IsNot Nothing) Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             If IsSyncCancelled = False Then
@@ -252,6 +262,7 @@ Module ModPymtTermsDATE
         ' Every field of this type is added here, not only the selected ones. Deselected columns
         ' are dropped after the insert, so until then the table has the full field list plus
         ' RowID.
+        colRead.Close()
         colRead = thread_dbCmd.ExecuteReader
 
         While (colRead.Read)
@@ -271,6 +282,7 @@ Module ModPymtTermsDATE
         If IncludeLineItems = True Then
 
             thread_dbCmd.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
+            colRead.Close()
             colRead = thread_dbCmd.ExecuteReader()
 
             While (colRead.Read)
@@ -284,6 +296,7 @@ Module ModPymtTermsDATE
 
             'REPLICATE EXACT FIELDS IN THE LineItemResults TRACKING TABLE AS THE FIELD SELECTION OF THE EXPORT
             thread_dbCmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
+            colRead.Close()
             colRead = thread_dbCmd.ExecuteReader
 
             While (colRead.Read)
@@ -329,6 +342,7 @@ Module ModPymtTermsDATE
 
         'SET DATABASE COMMAND TO DYNAMICALLY READ FIELD NAMES
         thread_dbCmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "'"
+        colRead.Close()
         colRead = thread_dbCmd.ExecuteReader
 
         While (colRead.Read)
@@ -337,6 +351,7 @@ Module ModPymtTermsDATE
 
         If IncludeLineItems = True Then
             thread_dbCmd.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
+            colRead.Close()
             colRead = thread_dbCmd.ExecuteReader
 
             While (colRead.Read)
@@ -492,6 +507,8 @@ Module ModPymtTermsDATE
 
             End If
 
+        ElseIf termsRes.StatusSeverity = "Error" Then
+            Throw New Exception(termsRes.StatusMessage)
         End If
 
         '6. NOW WRITE OUT THE RECORDS RETRIEVED TO THE DATABASE
@@ -601,6 +618,7 @@ Module ModPymtTermsDATE
             'now drop columns based on the entries in the deselected fields
             ' DROP TABLE STRUCTURE OF ALL FIELDS WHICH HAVE BEEN DESELECTED BY THE USER TO REDUCE TABLE CLUTTER 
             thread_dbCmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'"
+            colRead.Close()
             colRead = thread_dbCmd.ExecuteReader
 
             Do While (colRead.Read)

@@ -75,6 +75,9 @@ Module ModPymtTermsSTD
             ' The session may never have started, so errors from closing it are ignored.
             Try
                 SessMgr.EndSession()
+            Catch ex2 As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch ex2 As Exception
                 'Ignore these errors
@@ -103,6 +106,12 @@ Module ModPymtTermsSTD
 
         If isSQLConFailure = True Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch ex As Exception
+                'Ignore these errors
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbCrLf & vbCrLf & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
         End If
@@ -151,6 +160,7 @@ Module ModPymtTermsSTD
         If Not e.Error Is Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             ' IsSyncCancelled is set only inside the record loop, so a cancel requested before the
@@ -206,6 +216,7 @@ Module ModPymtTermsSTD
 
         'Create empty columns and set column properties
         dbcmd.CommandText = "SELECT FieldName, SQLType From Fields" & " Where FieldType = '" & FieldType & "'"
+        dbread.Close()
         dbread = dbcmd.ExecuteReader
         While dbread.Read
             If Not dbread(0) Is System.DBNull.Value Then
@@ -223,6 +234,7 @@ Module ModPymtTermsSTD
         If IncludeLineItems = True Then
 
             dbcmd.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
+            dbread.Close()
             dbread = dbcmd.ExecuteReader
 
             While dbread.Read
@@ -236,6 +248,7 @@ Module ModPymtTermsSTD
 
             'Create empty line item columns and set column properties
             dbcmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields" & " Where RecordType = '" & FieldType & "'"
+            dbread.Close()
             dbread = dbcmd.ExecuteReader
             While dbread.Read
                 If Not dbread(0) Is System.DBNull.Value Then
@@ -278,6 +291,7 @@ Module ModPymtTermsSTD
 
         'Add the export field columns to the data set
         dbcmd.CommandText = "SELECT FieldName From Fields" & " Where FieldType = '" & FieldType & "'"
+        dbread.Close()
         dbread = dbcmd.ExecuteReader
         While dbread.Read
             ' The temp table gets the same columns, in the same order, as ExportResults received
@@ -287,6 +301,7 @@ Module ModPymtTermsSTD
 
         If IncludeLineItems = True Then
             dbcmd.CommandText = "SELECT LineItemField From LineItemFields" & " Where RecordType = '" & FieldType & "'"
+            dbread.Close()
             dbread = dbcmd.ExecuteReader
             While dbread.Read
                 IxbeBexResults.Tables("tempLI").Columns.Add(dbread(0).ToString())
@@ -311,8 +326,8 @@ Module ModPymtTermsSTD
         ' DisposeBW clears the request set after each run, so it holds only the terms query
         ' appended above and its reply is at index 0.
         response = respList.GetAt(0)
-        ' Any non-zero status leaves the dataset empty, and the export still finishes as complete
-        ' with no rows.
+        ' An error status ends the export with its message. Any other non-zero status leaves the
+        ' dataset empty, and the export still finishes as complete with no rows.
         If response.StatusCode = 0 Then
 
             'Set values for response code * type
@@ -400,6 +415,8 @@ Module ModPymtTermsSTD
 
             End If
 
+        ElseIf response.StatusSeverity = "Error" Then
+            Throw New Exception(response.StatusMessage)
         End If
 
         'Check to see if sync as interrupted. 
@@ -503,6 +520,7 @@ Module ModPymtTermsSTD
 
             'Delete Unwanted Fields
             dbcmd.CommandText = "SELECT FieldName From Fields" & " Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'"
+            dbread.Close()
             dbread = dbcmd.ExecuteReader
             While dbread.Read
                 If Not dbread(0) Is System.DBNull.Value Then
@@ -519,7 +537,7 @@ Module ModPymtTermsSTD
 
         'Cleanup
         dbcmd.Dispose()
-        ' Only the last reader is disposed here. Earlier ones were replaced when dbread was
+        ' Only the last reader is disposed here. Earlier ones were closed before dbread was
         ' reassigned.
         dbread.Dispose()
         IxbeBexResults.Tables.Clear()

@@ -52,6 +52,9 @@ Module ModSalesOrders
             My.Settings.Save()
             Try
                 SessMgr.EndSession()
+            Catch ex2 As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch ex2 As Exception
             End Try
@@ -71,6 +74,11 @@ Module ModSalesOrders
         End If
         If isSQLConFailure = True Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch ex2 As Exception
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbNewLine & vbNewLine & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
         End If
@@ -106,6 +114,7 @@ Module ModSalesOrders
         If e.Error IsNot Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             If IsSyncCancelled = False Then Start.ExportComplete()
@@ -143,6 +152,7 @@ Module ModSalesOrders
                 End If
             End If
         End While
+        dr1.Close()
 
         '// Add necessary new columns in Export Results table.
         cmd1.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
@@ -153,6 +163,7 @@ Module ModSalesOrders
                 cmd1.ExecuteNonQuery()
             End If
         End While
+        dr1.Close()
 
         '// Delete all existing data in Export Results table.
         cmd1.CommandText = "DELETE From ExportResults"
@@ -171,6 +182,7 @@ Module ModSalesOrders
                     End If
                 End If
             End While
+            dr1.Close()
 
             '// Add necessary new columns in LineItemResults table.
             cmd1.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
@@ -181,6 +193,7 @@ Module ModSalesOrders
                     cmd1.ExecuteNonQuery()
                 End If
             End While
+            dr1.Close()
 
             '// Delete all existing data in LineItemResults table.
             cmd1.CommandText = "DELETE From LineItemResults"
@@ -235,6 +248,7 @@ Module ModSalesOrders
         While dr1.Read
             resultsDS.Tables("temp").Columns.Add(dr1(0).ToString)
         End While
+        dr1.Close()
 
         '// Create datatable columns that match the LineItemResults table.
         If IncludeLineItems = True Then
@@ -243,6 +257,7 @@ Module ModSalesOrders
             While dr1.Read
                 resultsDS.Tables("tempLI").Columns.Add(dr1(0).ToString)
             End While
+            dr1.Close()
         End If
 
         '// Initialize and nullify variables utilized in data parsing.
@@ -623,6 +638,8 @@ Module ModSalesOrders
 
                 End If
             End If
+        ElseIf response.StatusSeverity = "Error" Then
+            Throw New Exception(response.StatusMessage)
         End If
 
 
@@ -726,6 +743,7 @@ Module ModSalesOrders
                     cmd1.ExecuteNonQuery()
                 End If
             End While
+            dr1.Close()
 
             worker.ReportProgress(100, "Status: Disconnecting from Quickbooks ...")
         Else

@@ -99,6 +99,9 @@ Module ModSalesReps
             ' The session may never have opened, so errors from ending or closing it are ignored.
             Try
                 SessMgr.EndSession()
+            Catch
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch
             End Try
@@ -112,6 +115,11 @@ Module ModSalesReps
             Catch ex As Exception
                 conFailMsg = ex.Message.ToString
                 isSQLConFailure = True
+                Try
+                    SessMgr.EndSession()
+                    SessMgr.CloseConnection()
+                Catch
+                End Try
             End Try
 
         End If
@@ -178,6 +186,7 @@ Module ModSalesReps
         If Not e.Error Is Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             If IsSyncCancelled = False Then
@@ -231,6 +240,7 @@ Module ModSalesReps
         End While
 
         'Make sure all needed fields are in the export table
+        rdr_Columns4Del.Close()
         cmdClean.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
         rdr_Columns4Del = cmdClean.ExecuteReader()
 
@@ -248,6 +258,7 @@ Module ModSalesReps
         cmdClean.ExecuteNonQuery()
 
         If IncludeLineItems = True Then
+            rdr_Columns4Del.Close()
             cmdClean.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
 
             rdr_Columns4Del = cmdClean.ExecuteReader()
@@ -264,6 +275,7 @@ Module ModSalesReps
             End While
 
             'Make sure all needed fields are in the export table
+            rdr_Columns4Del.Close()
             cmdClean.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
             rdr_Columns4Del = cmdClean.ExecuteReader()
 
@@ -329,6 +341,7 @@ Module ModSalesReps
 
         'For export Table
 
+        rdr_Columns4Del.Close()
         cmdClean.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "'"
         rdr_Columns4Del = cmdClean.ExecuteReader()
 
@@ -343,6 +356,7 @@ Module ModSalesReps
 
         'Do the same for Line Items
         If IncludeLineItems = True Then
+            rdr_Columns4Del.Close()
             cmdClean.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
             rdr_Columns4Del = cmdClean.ExecuteReader()
 
@@ -375,8 +389,8 @@ Module ModSalesReps
 
         response = streamList.GetAt(0)
 
-        ' A nonzero status still falls through to finalizing, so the export completes with zero
-        ' rows rather than failing.
+        ' An error status ends the export with its message. Any other nonzero status still falls
+        ' through to finalizing, so the export completes with zero rows rather than failing.
         If response.StatusCode = 0 Then
             typeResp = response.Type
 
@@ -480,6 +494,8 @@ Module ModSalesReps
 
             End If
 
+        ElseIf response.StatusSeverity = "Error" Then
+            Throw New Exception(response.StatusMessage)
         End If
 
         ' Clean up the fields and make SQL safe
@@ -608,6 +624,7 @@ Module ModSalesReps
 
             'Delete unwanted columns.
 
+            rdr_Columns4Del.Close()
             cmdClean.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'"
             rdr_Columns4Del = cmdClean.ExecuteReader()
 

@@ -113,6 +113,9 @@ Module ModSalesTaxCodes
             Try
                 'tries to close the messy connection from the Quickbooks Session Manager in case an error occurs midsession
                 SessMgr.EndSession()
+            Catch exx As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch exx As Exception
             End Try
@@ -128,6 +131,13 @@ Module ModSalesTaxCodes
             Catch ex As Exception
                 conFailMsg = ex.Message.ToString()
                 isSQLConFailure = True
+                ' The QuickBooks session is already open, so it is closed here. Errors from
+                ' closing it are ignored so the original message is still shown.
+                Try
+                    SessMgr.EndSession()
+                    SessMgr.CloseConnection()
+                Catch exx As Exception
+                End Try
             End Try
         End If
 
@@ -204,11 +214,12 @@ Module ModSalesTaxCodes
 
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
 
-        ' When the worker throws, only the error text is shown. Neither ExportComplete nor
-        ' ExportCancelled is called.
+        ' When the worker throws, the error text is shown and the main form is reset through
+        ' ExportCancelled.
         If Not e.Error Is Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString())
+            Start.ExportCancelled()
             Exit Sub
         End If
 
@@ -278,6 +289,7 @@ Module ModSalesTaxCodes
 
         'Adds columns into list based on active fields in Program
         comm.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" + FieldType + "'"
+        CurColumn.Close()
         CurColumn = comm.ExecuteReader()
 
         While CurColumn.Read
@@ -297,6 +309,7 @@ Module ModSalesTaxCodes
 
             'Drops columns from the active field list in LineItemResults
             comm.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
+            CurColumn.Close()
             CurColumn = comm.ExecuteReader()
 
             While CurColumn.Read
@@ -310,6 +323,7 @@ Module ModSalesTaxCodes
 
             'Adds columns into list based on active line item fields in Program
             comm.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" + FieldType + "'"
+            CurColumn.Close()
             CurColumn = comm.ExecuteReader()
 
             While CurColumn.Read
@@ -356,6 +370,7 @@ Module ModSalesTaxCodes
         Dim row As DataRow = Nothing
         Dim rowLI As DataRow = Nothing
         comm.CommandText = "SELECT FieldName From Fields Where FieldType = '" + FieldType + "'"
+        CurColumn.Close()
         CurColumn = comm.ExecuteReader()
 
         While CurColumn.Read
@@ -364,6 +379,7 @@ Module ModSalesTaxCodes
 
         If IncludeLineItems = True Then
             comm.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" + FieldType + "'"
+            CurColumn.Close()
             CurColumn = comm.ExecuteReader()
 
             While CurColumn.Read
@@ -386,8 +402,9 @@ Module ModSalesTaxCodes
         responseObj = responseSetObj.ResponseList
         response = responseObj.GetAt(0)
 
-        ' Only a status of 0 is processed. Any other status leaves "temp" empty, and the run still
-        ' ends through ExportComplete with an empty ExportResults table.
+        ' Only a status of 0 is processed. An error status ends the run with its message. Any other
+        ' status leaves "temp" empty, and the run still ends through ExportComplete with an empty
+        ' ExportResults table.
         If response.StatusCode = 0 Then
             returnType = response.Type
             If returnType.GetValue = QBFC10.ENResponseType.rtSalesTaxCodeQueryRs Then
@@ -454,6 +471,8 @@ Module ModSalesTaxCodes
                     Next
                 End If
             End If
+        ElseIf response.StatusSeverity = "Error" Then
+            Throw New Exception(response.StatusMessage)
         End If
 
         'Cleaning data
@@ -594,6 +613,7 @@ Module ModSalesTaxCodes
 
             'truncates extra columns from the ExportResults table
             comm.CommandText = "SELECT FieldName From Fields Where FieldType = '" + FieldType + "' AND IsIncluded = 'False'"
+            CurColumn.Close()
             CurColumn = comm.ExecuteReader()
 
             While CurColumn.Read

@@ -84,6 +84,9 @@ Module ModSalesTaxGroups
             ' ignored so the original message is the one shown.
             Try
                 SessMgr.EndSession()
+            Catch exx As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch exx As Exception
 
@@ -109,6 +112,12 @@ Module ModSalesTaxGroups
 
         If isSQLConFailure = True Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch exx As Exception
+
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbNewLine & vbNewLine & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
         End If
@@ -157,6 +166,7 @@ Module ModSalesTaxGroups
         If e.Error IsNot Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             If IsSyncCancelled = False Then
@@ -200,6 +210,7 @@ Module ModSalesTaxGroups
                 End If
             End If
         End While
+        sqlReader.Close()
         sqlQuery.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
         sqlReader = sqlQuery.ExecuteReader
         While sqlReader.Read
@@ -216,6 +227,7 @@ Module ModSalesTaxGroups
         If IncludeLineItems = True Then
             ' The same drop-and-rebuild is applied to LineItemResults, but only when line items
             ' are requested.
+            sqlReader.Close()
             sqlQuery.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
             sqlReader = sqlQuery.ExecuteReader
             While sqlReader.Read
@@ -226,6 +238,7 @@ Module ModSalesTaxGroups
                     End If
                 End If
             End While
+            sqlReader.Close()
             sqlQuery.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
             sqlReader = sqlQuery.ExecuteReader
             While sqlReader.Read
@@ -274,12 +287,14 @@ Module ModSalesTaxGroups
         dsExportData.Tables.Add("tempLI")
         Dim dtrow As DataRow = Nothing
         Dim dtrowLI As DataRow = Nothing
+        sqlReader.Close()
         sqlQuery.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "'"
         sqlReader = sqlQuery.ExecuteReader
         While sqlReader.Read
             dsExportData.Tables("temp").Columns.Add(sqlReader(0).ToString)
         End While
         If IncludeLineItems = True Then
+            sqlReader.Close()
             sqlQuery.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
             sqlReader = sqlQuery.ExecuteReader
             While sqlReader.Read
@@ -300,8 +315,9 @@ Module ModSalesTaxGroups
         responseList = msgSetResponse.ResponseList
         ' Only the first response is read; it is the single query appended above.
         resp = responseList.GetAt(0)
-        ' A non-zero status skips reading the groups entirely. The finalize block below still runs
-        ' with empty tables and reports completion.
+        ' An error status ends the run with the status message from Quickbooks. Any other non-zero
+        ' status skips reading the groups entirely. The finalize block below still runs with empty
+        ' tables and reports completion.
         If resp.StatusCode = 0 Then
             responseType = resp.Type
             Select Case responseType.GetValue
@@ -449,6 +465,8 @@ Module ModSalesTaxGroups
                     End If
 
             End Select
+        ElseIf resp.StatusSeverity = "Error" Then
+            Throw New Exception(resp.StatusMessage)
         End If
 
         ' A cancelled run writes nothing, so the tables stay as they were emptied above.
@@ -537,6 +555,7 @@ Module ModSalesTaxGroups
             ' Fields marked as not included are dropped only after the rows are inserted. They are
             ' filled during the export but absent from the final table. This applies only to
             ' ExportResults.
+            sqlReader.Close()
             sqlQuery.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'"
             sqlReader = sqlQuery.ExecuteReader
             While sqlReader.Read

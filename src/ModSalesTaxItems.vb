@@ -91,6 +91,9 @@ Module ModSalesTaxItems
             ' discarded.
             Try
                 SessMgr.EndSession()
+            Catch ex2 As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch ex2 As Exception
             End Try
@@ -104,6 +107,12 @@ Module ModSalesTaxItems
             Catch ex As Exception
                 conFailMsg = ex.Message.ToString
                 isSQLConFailure = True
+                ' The QuickBooks session is already open here, so it is ended on a best effort basis.
+                Try
+                    SessMgr.EndSession()
+                    SessMgr.CloseConnection()
+                Catch ex2 As Exception
+                End Try
             End Try
         End If
 
@@ -168,13 +177,14 @@ Module ModSalesTaxItems
     End Sub
 
     ''' <summary>
-    ''' Resources are released before the form is notified. On an error only the message is shown,
-    ''' and neither ExportComplete nor ExportCancelled is called.
+    ''' Resources are released before the form is notified. On an error the message is shown and
+    ''' ExportCancelled is called.
     ''' </summary>
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         If e.Error IsNot Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             If IsSyncCancelled = False Then
@@ -223,6 +233,7 @@ Module ModSalesTaxItems
             End If
         End While
 
+        thread_Reader.Close()
         thread_Command.CommandText = ("SELECT FieldName, SQLType From Fields " & _
                                     "Where FieldType = '" & FieldType & "'")
         thread_Reader = thread_Command.ExecuteReader
@@ -244,6 +255,7 @@ Module ModSalesTaxItems
 
         If IncludeLineItems = True Then
 
+            thread_Reader.Close()
             thread_Command.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
             thread_Reader = thread_Command.ExecuteReader
 
@@ -256,6 +268,7 @@ Module ModSalesTaxItems
                 End If
             End While
 
+            thread_Reader.Close()
             thread_Command.CommandText = ("SELECT LineItemField, SQLType From LineItemFields " & _
                                         "Where RecordType = '" & FieldType & "'")
             thread_Reader = thread_Command.ExecuteReader
@@ -311,6 +324,7 @@ Module ModSalesTaxItems
         ' The temp table takes every configured field, whether included or not. The field list
         ' must contain QuickbooksID, IsActive, DateCreated, LastModified, Name, Description,
         ' TaxRate and TaxAgency, or the row assignments below fail.
+        thread_Reader.Close()
         thread_Command.CommandText = ("SELECT FieldName From Fields " & _
                                     "Where FieldType = '" & FieldType & "'")
         thread_Reader = thread_Command.ExecuteReader
@@ -319,6 +333,7 @@ Module ModSalesTaxItems
         End While
 
         If IncludeLineItems = True Then
+            thread_Reader.Close()
             thread_Command.CommandText = ("SELECT LineItemField From LineItemFields " & _
                                     "Where RecordType = '" & FieldType & "'")
             thread_Reader = thread_Command.ExecuteReader
@@ -354,8 +369,8 @@ Module ModSalesTaxItems
         ' Only one request was appended, so only the first response is read.
         qbResp = qbRespList.GetAt(0)
 
-        ' Any nonzero status skips the loop. The tables then stay empty, and the run still
-        ' finishes as complete rather than cancelled.
+        ' An error status ends the run with its message. Any other nonzero status skips the loop.
+        ' The tables then stay empty, and the run still finishes as complete rather than cancelled.
         If qbResp.StatusCode = 0 Then
 
             'Get the response type
@@ -505,6 +520,8 @@ Module ModSalesTaxItems
 
             End If
 
+        ElseIf qbResp.StatusSeverity = "Error" Then
+            Throw New Exception(qbResp.StatusMessage)
         End If
 
         ' Rows are written only when the run was not cancelled. A cancelled run leaves
@@ -627,6 +644,7 @@ Module ModSalesTaxItems
 
             ' This must run after the inserts. Every configured field was filled and inserted, and
             ' the ones marked not included are dropped from the results afterwards.
+            thread_Reader.Close()
             thread_Command.CommandText = ("SELECT FieldName From Fields " & _
                                     "Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'")
             thread_Reader = thread_Command.ExecuteReader

@@ -82,6 +82,9 @@ Module ModServices
             ' ignored so the original message is shown.
             Try
                 SessMgr.EndSession()
+            Catch ee As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch ee As Exception
                 'do nothing, just cleanup
@@ -97,6 +100,12 @@ Module ModServices
             Catch ex As Exception
                 conFailMsg = ex.Message.ToString()  'technical message
                 isSQLConFailure = True
+                Try
+                    SessMgr.EndSession()
+                    SessMgr.CloseConnection()
+                Catch ee As Exception
+                    'do nothing, just cleanup
+                End Try
             End Try
         End If
 
@@ -164,11 +173,11 @@ Module ModServices
         End If
     End Sub
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
-        ' On a worker exception, neither ExportComplete nor ExportCancelled is called; only the
-        ' message is shown.
+        ' On a worker exception, the message is shown and ExportCancelled is called.
         If e.Error IsNot Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString())
+            Start.ExportCancelled()
             Exit Sub
         Else
             DisposeBW()
@@ -217,6 +226,7 @@ Module ModServices
         End While
 
         sCmd.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
+        reader1.Close()
         reader1 = sCmd.ExecuteReader
         While reader1.Read
             If reader1.Item(0) IsNot System.DBNull.Value Then
@@ -233,6 +243,7 @@ Module ModServices
 
         If IncludeLineItems = True Then
             sCmd.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
+            reader1.Close()
             reader1 = sCmd.ExecuteReader
             While reader1.Read
                 If reader1.Item(0) IsNot System.DBNull.Value Then
@@ -246,6 +257,7 @@ Module ModServices
             ' Line item columns come from LineItemFields, matched on RecordType rather than
             ' FieldType.
             sCmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
+            reader1.Close()
             reader1 = sCmd.ExecuteReader
             While reader1.Read
                 If reader1.Item(0) IsNot System.DBNull.Value Then
@@ -294,6 +306,7 @@ Module ModServices
         ' assigned below (QuickbooksID to SaP_PrefVendor) must exist there. A missing one makes
         ' the assignment throw inside the worker.
         sCmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "'"
+        reader1.Close()
         reader1 = sCmd.ExecuteReader
         While reader1.Read
             dset.Tables("temp").Columns.Add(reader1.Item(0).ToString)
@@ -301,6 +314,7 @@ Module ModServices
 
         If IncludeLineItems = True Then
             sCmd.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
+            reader1.Close()
             reader1 = sCmd.ExecuteReader
             While reader1.Read
                 dset.Tables("tempLI").Columns.Add(reader1.Item(0).ToString)
@@ -340,8 +354,9 @@ Module ModServices
         ' list and checking the status code/info and the details of the response is a great way to see what actually happened.
         '   This is also great for troubleshooting.
         rawMsg = respList.GetAt(0)
-        ' Only the first response is examined, since only one request is appended. A non-zero
-        ' status writes no rows but still runs the finalize steps below.
+        ' Only the first response is examined, since only one request is appended. An error
+        ' status ends the run with its message. Any other non-zero status writes no rows but
+        ' still runs the finalize steps below.
         If rawMsg.StatusCode = 0 Then
             ' Get the actual response object for the current request exposed as a property of the response
             ' message.
@@ -535,6 +550,8 @@ Module ModServices
 
                 End If
             End If
+        ElseIf rawMsg.StatusSeverity = "Error" Then
+            Throw New Exception(rawMsg.StatusMessage)
         End If
 
         ' When cancelled, nothing is inserted and the excluded columns are not dropped.
@@ -641,6 +658,7 @@ Module ModServices
             ' RowID, the included fields and any CSTM_ columns. This runs only when the export was
             ' not cancelled.
             sCmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'"
+            reader1.Close()
             reader1 = sCmd.ExecuteReader
             While reader1.Read
                 If reader1.Item(0) IsNot System.DBNull.Value Then
@@ -657,8 +675,8 @@ Module ModServices
 
 
         sCmd.Dispose()
-        ' reader1 refers only to the last reader opened; the earlier readers are replaced without
-        ' being disposed.
+        ' reader1 refers only to the last reader opened; each earlier reader is closed before it is
+        ' replaced.
         reader1.Dispose()
         dset.Tables.Clear()
         dset.Dispose()

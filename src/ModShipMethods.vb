@@ -73,6 +73,9 @@ Module ModShipMethods
             ' it is attempted, to release whatever did open.
             Try
                 SessMgr.EndSession()
+            Catch ex1 As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch ex1 As Exception
                 'err doesn't matter here.
@@ -98,6 +101,12 @@ Module ModShipMethods
 
         If isSQLConFailure Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch ex1 As Exception
+                'err doesn't matter here.
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." + vbNewLine + vbNewLine + "Details: " + conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
         End If
@@ -150,6 +159,7 @@ Module ModShipMethods
         If e.Error IsNot Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString())
+            Start.ExportCancelled()
         Else
             DisposeBW()
             If IsSyncCancelled = False Then
@@ -198,6 +208,7 @@ Module ModShipMethods
         End While
 
         thread_cmd_flush.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
+        thread_reader_flush.Close()
         thread_reader_flush = thread_cmd_flush.ExecuteReader()
         While thread_reader_flush.Read()
             If thread_reader_flush(0) IsNot DBNull.Value Then
@@ -211,6 +222,7 @@ Module ModShipMethods
 
         If IncludeLineItems = True Then
             thread_cmd_flush.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
+            thread_reader_flush.Close()
             thread_reader_flush = thread_cmd_flush.ExecuteReader()
             While thread_reader_flush.Read()
                 If thread_reader_flush(0) IsNot DBNull.Value Then
@@ -223,6 +235,7 @@ Module ModShipMethods
             End While
 
             thread_cmd_flush.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
+            thread_reader_flush.Close()
             thread_reader_flush = thread_cmd_flush.ExecuteReader()
             While thread_reader_flush.Read()
                 If thread_reader_flush(0) IsNot DBNull.Value Then
@@ -267,6 +280,7 @@ Module ModShipMethods
         ' The temp table takes its columns in the same order as the Fields rows, and the inserts
         ' below use that order.
         thread_cmd_flush.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "'"
+        thread_reader_flush.Close()
         thread_reader_flush = thread_cmd_flush.ExecuteReader()
         While thread_reader_flush.Read()
             temp.Tables("temp").Columns.Add(thread_reader_flush(0).ToString())
@@ -274,6 +288,7 @@ Module ModShipMethods
 
         If IncludeLineItems Then
             thread_cmd_flush.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
+            thread_reader_flush.Close()
             thread_reader_flush = thread_cmd_flush.ExecuteReader()
             While thread_reader_flush.Read()
                 temp.Tables("tempLI").Columns.Add(thread_reader_flush(0).ToString())
@@ -290,9 +305,12 @@ Module ModShipMethods
         responseList = msgSetRs.ResponseList
         response = responseList.GetAt(0)
 
-        ' A failed status or an unexpected response type jumps past loading. Finalizing then runs
-        ' with no rows, so the tables end up rebuilt and empty, and the export still reports
-        ' complete.
+        ' An error status ends the run with its message. Any other non-zero status or an unexpected
+        ' response type jumps past loading. Finalizing then runs with no rows, so the tables end up
+        ' rebuilt and empty, and the export still reports complete.
+        If response.StatusSeverity = "Error" Then
+            Throw New Exception(response.StatusMessage)
+        End If
         If response.StatusCode <> 0 Then
             GoTo temptableloadend
         End If
@@ -471,6 +489,7 @@ temptableloadend:
 
             ''THE CODE BELOW DELETES ALL 'EXCLUDED' COLUMNS FROM THE SQL TABLE....NOTE THAT FOR NOT IT WILL NOT DELETE THE COLUMN FROM ANY OTHER FIELDTYPES
             thread_cmd_flush.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = '" & False & "'"
+            thread_reader_flush.Close()
             thread_reader_flush = thread_cmd_flush.ExecuteReader()
             While thread_reader_flush.Read()
                 If thread_reader_flush(0) IsNot DBNull.Value Then

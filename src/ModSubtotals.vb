@@ -65,6 +65,9 @@ Module ModSubtotals
             ' The session may be only partly open here, so closing errors are ignored.
             Try
                 SessMgr.EndSession()
+            Catch
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch
             End Try
@@ -89,6 +92,11 @@ Module ModSubtotals
 
         If isSQLConFailure Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbNewLine & vbNewLine & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
         End If
@@ -134,17 +142,20 @@ Module ModSubtotals
 
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As ComponentModel.RunWorkerCompletedEventArgs)
 
-        ' On a worker error only the message is shown; neither ExportComplete nor ExportCancelled
-        ' is called.
+        ' On a worker error the message is shown and ExportCancelled is called.
         If e.Error IsNot Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
-            If IsSyncCancelled = False Then
+            If IsSyncFailure = True Then
+                MessageBox.Show("IxbeBex received an error from Quickbooks and is unable to complete your export." & vbNewLine & vbNewLine & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            End If
+            If IsSyncCancelled = False And IsSyncFailure = False Then
                 Start.ExportComplete()
             End If
-            If IsSyncCancelled = True Then
+            If IsSyncCancelled = True Or IsSyncFailure = True Then
                 Start.ExportCancelled()
             End If
         End If
@@ -179,6 +190,7 @@ Module ModSubtotals
                 End If
             End If
         End While
+        readetcr.Close()
 
         SqlTextCmd.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
         readetcr = SqlTextCmd.ExecuteReader()
@@ -190,6 +202,7 @@ Module ModSubtotals
                 SqlTextCmd.ExecuteNonQuery()
             End If
         End While
+        readetcr.Close()
 
         ' Rows are deleted only after the columns are rebuilt, so the table starts every export
         ' empty.
@@ -207,6 +220,7 @@ Module ModSubtotals
                     End If
                 End If
             End While
+            readetcr.Close()
             SqlTextCmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
             readetcr = SqlTextCmd.ExecuteReader()
             While readetcr.Read() 'Add new columns for Line Items
@@ -215,6 +229,7 @@ Module ModSubtotals
                     SqlTextCmd.ExecuteNonQuery()
                 End If
             End While
+            readetcr.Close()
             SqlTextCmd.CommandText = "DELETE From LineItemResults" 'Clear the contents from previous exports
             SqlTextCmd.ExecuteNonQuery()
         End If
@@ -251,12 +266,14 @@ Module ModSubtotals
         While (readetcr.Read())
             ds.Tables("temp").Columns.Add(readetcr.Item(0).ToString)
         End While
+        readetcr.Close()
         If IncludeLineItems = True Then
             SqlTextCmd.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
             readetcr = SqlTextCmd.ExecuteReader()
             While (readetcr.Read())
                 ds.Tables("tempLI").Columns.Add(readetcr.Item(0).ToString)
             End While
+            readetcr.Close()
         End If
 
         Dim Itm_QBID As String = Nothing : Dim Itm_IsActive As String = Nothing : Dim Itm_TimeCreated As String = Nothing : Dim Itm_TimeModified As String = Nothing : Dim Itm_Name As String = Nothing : Dim Itm_Description As String = Nothing : Dim Itm_Type As String = Nothing
@@ -269,8 +286,8 @@ Module ModSubtotals
         Dim Per As Double
         Dim curStat As String
 
-        ' A non-zero status skips all records, but IsSyncCancelled stays False, so the empty
-        ' export is still reported as complete.
+        ' A non-zero status skips all records; an error severity marks the run as failed, so
+        ' nothing is finalized and the error is shown.
         If gResponse.StatusCode = 0 Then
             gRespType = gResponse.Type           'Check if custom data was retrieved
             ' Only a response of type 1092 is read; any other type leaves the result tables empty
@@ -378,9 +395,12 @@ Module ModSubtotals
                     Next
                 End If
             End If
+        ElseIf gResponse.StatusSeverity = "Error" Then
+            IsSyncFailure = True
+            conFailMsg = gResponse.StatusMessage
         End If
 
-        If IsSyncCancelled = False Then
+        If IsSyncCancelled = False And IsSyncFailure = False Then
             worker.ReportProgress(100, "Status: Finalizing ...")
 
             gReqType = Nothing : gResponseSet = Nothing : gResponseList = Nothing : gResponse = Nothing : gRespType = Nothing : gRetList = Nothing : gItm = Nothing

@@ -73,6 +73,9 @@ Module ModTimeTracking
             ' error.
             Try
                 SessMgr.EndSession()
+            Catch exp As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch exp As Exception
             End Try
@@ -94,6 +97,11 @@ Module ModTimeTracking
         End If
         If isSQLConFailure = True Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch exp As Exception
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbNewLine & vbNewLine & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
         End If
@@ -136,13 +144,14 @@ Module ModTimeTracking
         End If
     End Sub
     ''' <summary>
-    ''' In both branches DisposeBW runs before any dialog or form call. After an error, neither
-    ''' ExportComplete nor ExportCancelled is called.
+    ''' In both branches DisposeBW runs before any dialog or form call. After an error, the message
+    ''' is shown and ExportCancelled is called.
     ''' </summary>
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         If e.Error IsNot Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             If IsSyncCancelled = False Then
@@ -187,6 +196,7 @@ Module ModTimeTracking
         End While
         ' Column names and SQL types are taken from Fields exactly as stored.
         thread_cmd.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
+        thread_dr.Dispose()
         thread_dr = thread_cmd.ExecuteReader
         While thread_dr.Read
             If Not thread_dr(0) Is DBNull.Value Then
@@ -202,6 +212,7 @@ Module ModTimeTracking
         ' keeps its earlier contents.
         If IncludeLineItems = True Then
             thread_cmd.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
+            thread_dr.Dispose()
             thread_dr = thread_cmd.ExecuteReader
             While thread_dr.Read
                 If Not thread_dr(0) Is DBNull.Value Then
@@ -212,6 +223,7 @@ Module ModTimeTracking
                 End If
             End While
             thread_cmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
+            thread_dr.Dispose()
             thread_dr = thread_cmd.ExecuteReader
             While thread_dr.Read
                 If Not thread_dr(0) Is DBNull.Value Then
@@ -256,6 +268,7 @@ Module ModTimeTracking
         ' list are both built from these same columns, so names and values line up. The row(...)
         ' assignments below need each of those names to exist here, or they throw.
         thread_cmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "'"
+        thread_dr.Dispose()
         thread_dr = thread_cmd.ExecuteReader
         While thread_dr.Read
             exportDS.Tables("temp").Columns.Add(thread_dr(0).ToString)
@@ -264,6 +277,7 @@ Module ModTimeTracking
 
         If IncludeLineItems = True Then
             thread_cmd.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
+            thread_dr.Dispose()
             thread_dr = thread_cmd.ExecuteReader
             While thread_dr.Read
                 exportDS.Tables("tempLI").Columns.Add(thread_dr(0).ToString)
@@ -457,6 +471,8 @@ Module ModTimeTracking
                     End If
                 End If
 
+            ElseIf rs.StatusSeverity = "Error" Then
+                Throw New Exception(rs.StatusMessage)
             End If
             'begin the insertion process unless the cancel button was pressed
             'by this time the temp dataset should be populated and ready to go.  the next step is to prepare the strings that will be sent to SQL
@@ -546,6 +562,7 @@ Module ModTimeTracking
             ' still fetched and filled. The next run re-adds them when the table is rebuilt at the
             ' start of OnWork.
             thread_cmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'"
+            thread_dr.Dispose()
             thread_dr = thread_cmd.ExecuteReader
             While thread_dr.Read
                 If Not thread_dr(0) Is DBNull.Value Then

@@ -74,6 +74,9 @@ Module ModToDoList
             My.Settings.Save()
             Try
                 SessMgr.EndSession()
+            Catch
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch
             End Try
@@ -86,6 +89,11 @@ Module ModToDoList
             Catch CEx As Exception
                 conFailMsg = CEx.Message.ToString
                 isSQLConFailure = True
+                Try
+                    SessMgr.EndSession()
+                    SessMgr.CloseConnection()
+                Catch
+                End Try
             End Try
         End If
 
@@ -136,6 +144,7 @@ Module ModToDoList
         If Not e.Error Is Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             ' Resources are released before the form is told the outcome, in both branches.
             DisposeBW()
@@ -182,6 +191,7 @@ Module ModToDoList
 
         ' Add export results table for current sync job
         thread_cmd.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
+        thread_reader.Close()
         thread_reader = thread_cmd.ExecuteReader
         While thread_reader.Read
             If Not thread_reader.Item(0) Is DBNull.Value Then
@@ -203,6 +213,7 @@ Module ModToDoList
         If IncludeLineItems Then
             ' Remove export results table for previous sync job
             thread_cmd.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
+            thread_reader.Close()
             thread_reader = thread_cmd.ExecuteReader
             While thread_reader.Read
                 If Not thread_reader.Item(0) Is DBNull.Value Then
@@ -217,6 +228,7 @@ Module ModToDoList
 
             ' Add export results table for current sync job
             thread_cmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
+            thread_reader.Close()
             thread_reader = thread_cmd.ExecuteReader
             While thread_reader.Read
                 If Not thread_reader.Item(0) Is DBNull.Value Then
@@ -262,6 +274,7 @@ Module ModToDoList
 
         ' Add all columns for ExportResultsTable
         thread_cmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "'"
+        thread_reader.Close()
         thread_reader = thread_cmd.ExecuteReader
         While thread_reader.Read
             ' The temp columns come from Fields, but the loop below writes fixed names
@@ -273,6 +286,7 @@ Module ModToDoList
         If IncludeLineItems Then
             ' Add all columns for LineItemsResultsTable
             thread_cmd.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
+            thread_reader.Close()
             thread_reader = thread_cmd.ExecuteReader
             While thread_reader.Read
                 objDS.Tables("tempLI").Columns.Add(thread_reader.Item(0).ToString)
@@ -291,8 +305,9 @@ Module ModToDoList
         ' Only one request was appended, so its response is the first entry.
         response = responseList.GetAt(0)
 
-        ' A nonzero status or an unexpected response type leaves temp empty. Finalizing still runs
-        ' and writes no rows, with no message.
+        ' An error status ends the run with its message. Any other nonzero status or an unexpected
+        ' response type leaves temp empty. Finalizing still runs and writes no rows, with no
+        ' message.
         If response.StatusCode = 0 Then
             responseType = response.Type
             If responseType.GetValue = ENResponseType.rtToDoQueryRs Then
@@ -347,6 +362,8 @@ Module ModToDoList
                     Next
                 End If
             End If
+        ElseIf response.StatusSeverity = "Error" Then
+            Throw New Exception(response.StatusMessage)
         End If
 
         If IsSyncCancelled = False Then
@@ -430,6 +447,7 @@ Module ModToDoList
 
             'Remove Columns Not Selected (IsIncluded = False)
             thread_cmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'"
+            thread_reader.Close()
             thread_reader = thread_cmd.ExecuteReader
             While thread_reader.Read
                 If Not thread_reader.Item(0) Is DBNull.Value Then

@@ -97,6 +97,9 @@ Module ModVendorTypes
             ' and the first message kept in conFailMsg is what gets shown.
             Try
                 SessMgr.EndSession()
+            Catch errLCV As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch errLCV As Exception
             End Try
@@ -128,6 +131,14 @@ Module ModVendorTypes
         If isSQLConFailure = True Then
             'Fail Initial Database Connection.
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+            Catch errLCV As Exception
+            End Try
+            Try
+                SessMgr.CloseConnection()
+            Catch errLCV As Exception
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbNewLine & vbNewLine & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
         End If
@@ -187,8 +198,8 @@ Module ModVendorTypes
     End Sub
 
     ''' <summary>
-    ''' Connections and the session are released first in both branches. After an error only the
-    ''' message is shown, and neither ExportComplete nor ExportCancelled is called.
+    ''' Connections and the session are released first in both branches. After an error the
+    ''' message is shown and ExportCancelled is called.
     ''' </summary>
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
 
@@ -196,6 +207,7 @@ Module ModVendorTypes
             'Dispose of objects if there was an error
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             'Dispose of objects if there was no error
             DisposeBW()
@@ -252,6 +264,7 @@ Module ModVendorTypes
                 InToSQl.ExecuteNonQuery()
             End If
         End While
+        DB_reader.Close()
 
 
         ' SQLType is appended as written after the column name, so it must be a valid SQL Server
@@ -264,6 +277,7 @@ Module ModVendorTypes
                 InToSQl.ExecuteNonQuery()
             End If
         End While
+        DB_reader.Close()
 
         ' The delete runs after the rebuild, so no rows from an earlier run reach this export.
         InToSQl.CommandText = "DELETE From ExportResults" 'If older data has not been cleared from the Results Table, do it now.
@@ -282,6 +296,7 @@ Module ModVendorTypes
                     InToSQl.ExecuteNonQuery()
                 End If
             End While
+            DB_reader.Close()
 
             ' LineItemFields keys on RecordType where Fields uses FieldType.
             InToSQl.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'" 'Get SQLType and Field Names to add to new LineItemResults Table. 
@@ -293,6 +308,7 @@ Module ModVendorTypes
                     InToSQl.ExecuteNonQuery()
                 End If
             End While
+            DB_reader.Close()
 
             InToSQl.CommandText = "DELETE From LineItemResults" 'If older data has not been cleared from the Results Table, do it now.
             InToSQl.ExecuteNonQuery()
@@ -348,6 +364,7 @@ Module ModVendorTypes
             records.Tables("temp").Columns.Add(DB_reader(0).ToString)
 
         End While
+        DB_reader.Close()
 
         'Dynamically get list of columns from LI Fields Table if LI Reporting is On
         If IncludeLineItems = True Then
@@ -359,6 +376,7 @@ Module ModVendorTypes
                 records.Tables("tempLI").Columns.Add(DB_reader(0).ToString)
 
             End While
+            DB_reader.Close()
 
         End If
 
@@ -377,8 +395,9 @@ Module ModVendorTypes
         ' Only one request was appended, so the first response is the vendor type query.
         response = responseList.GetAt(0)
 
-        ' A nonzero status skips the fetch, but the flow still goes on to finalize. ExportResults
-        ' is left with the rebuilt columns and no rows.
+        ' An error status ends the run with its message. Any other nonzero status skips the fetch,
+        ' but the flow still goes on to finalize. ExportResults is left with the rebuilt columns and
+        ' no rows.
         If response.StatusCode = 0 Then
 
             ' responseType is a unique identifier for the kind of response we requested 
@@ -501,6 +520,8 @@ Module ModVendorTypes
 
             End If
 
+        ElseIf response.StatusSeverity = "Error" Then
+            Throw New Exception(response.StatusMessage)
         End If
 
         'Update ProgressBar to 100% now that the sync is complete.

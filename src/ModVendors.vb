@@ -74,6 +74,9 @@ Module ModVendors
             My.Settings.Save()
             Try
                 SessMgr.EndSession()
+            Catch ex2 As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch ex2 As Exception
             End Try
@@ -88,6 +91,11 @@ Module ModVendors
             Catch ex As Exception
                 conFailMsg = ex.Message.ToString
                 isSQLConFailure = True
+                Try
+                    SessMgr.EndSession()
+                    SessMgr.CloseConnection()
+                Catch ex2 As Exception
+                End Try
             End Try
         End If
 
@@ -148,14 +156,15 @@ Module ModVendors
     End Sub
     ''' <summary>
     ''' Resources are released before the form is told the outcome. An error raised in OnWork shows
-    ''' only its message. Otherwise IsSyncCancelled decides between ExportComplete and
-    ''' ExportCancelled.
+    ''' its message and ends in ExportCancelled. Otherwise IsSyncCancelled decides between
+    ''' ExportComplete and ExportCancelled.
     ''' </summary>
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
 
         If Not (e.Error Is Nothing) Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             If Not IsSyncCancelled Then
@@ -207,6 +216,7 @@ Module ModVendors
                 End If
             End If
         Loop
+        thread_SQLDR.Close()
         thread_SQLCMD.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
         thread_SQLDR = thread_SQLCMD.ExecuteReader
         Do While thread_SQLDR.Read
@@ -215,6 +225,7 @@ Module ModVendors
                 thread_SQLCMD.ExecuteNonQuery()
             End If
         Loop
+        thread_SQLDR.Close()
         thread_SQLCMD.CommandText = "DELETE From ExportResults"
         thread_SQLCMD.ExecuteNonQuery()
 
@@ -231,6 +242,7 @@ Module ModVendors
                     End If
                 End If
             Loop
+            thread_SQLDR.Close()
             thread_SQLCMD.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
             thread_SQLDR = thread_SQLCMD.ExecuteReader
             Do While thread_SQLDR.Read
@@ -239,6 +251,7 @@ Module ModVendors
                     thread_SQLCMD.ExecuteNonQuery()
                 End If
             Loop
+            thread_SQLDR.Close()
             thread_SQLCMD.CommandText = "DELETE From LineItemResults"
             thread_SQLCMD.ExecuteNonQuery()
         End If
@@ -312,12 +325,14 @@ Module ModVendors
             ' ExportResults, so the INSERT column list below matches the table.
             dS.Tables("temp").Columns.Add((thread_SQLDR(0).ToString))
         Loop
+        thread_SQLDR.Close()
         If IncludeLineItems = True Then
             thread_SQLCMD.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
             thread_SQLDR = thread_SQLCMD.ExecuteReader
             Do While thread_SQLDR.Read
                 dS.Tables("tempLI").Columns.Add(thread_SQLDR(0).ToString)
             Loop
+            thread_SQLDR.Close()
         End If
 
         'RESET AND EXECUTE QB REQUEST
@@ -364,8 +379,9 @@ Module ModVendors
         response2 = SessMgr.DoRequests(msgSetRq)
         responseList2 = response2.ResponseList
         response = responseList2.GetAt(0)
-        ' On any other status, or on another response type, no rows are gathered. Finalizing still
-        ' runs, so ExportResults is left empty but reshaped, and the run ends as complete.
+        ' An error status ends the run with its message. On any other status, or on another response
+        ' type, no rows are gathered. Finalizing still runs, so ExportResults is left empty but
+        ' reshaped, and the run ends as complete.
         If response.StatusCode = 0 Then
             responsetype = response.Type
             If responsetype.GetValue = 1110 Then
@@ -569,6 +585,8 @@ Module ModVendors
                     Next
                 End If
             End If
+        ElseIf response.StatusSeverity = "Error" Then
+            Throw New Exception(response.StatusMessage)
         End If
 
         ' The reset, cleaning, insert and column-drop steps all run only when the run was not
@@ -673,6 +691,7 @@ Module ModVendors
                     thread_SQLCMD.ExecuteNonQuery()
                 End If
             Loop
+            thread_SQLDR.Close()
 
             ' The accounting session itself is closed later, by DisposeBW, in OnWorkComplete.
             worker.ReportProgress(100, "Status: Disconnecting from Quickbooks ...")
@@ -680,8 +699,8 @@ Module ModVendors
         Else
             worker.ReportProgress(0, "Status: Export Cancelled ...")
         End If
-        ' The reader disposed here is the last one opened. Earlier readers are replaced when the
-        ' command runs again.
+        ' The reader disposed here is the last one opened. Earlier readers are closed after their
+        ' loops.
         thread_SQLCMD.Dispose()
         thread_SQLDR.Dispose()
         dS.Tables.Clear()

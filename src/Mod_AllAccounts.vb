@@ -104,6 +104,9 @@ Module Mod_AllAccounts
             ' begun, so any error here is ignored.
             Try
                 SessMgr.EndSession()
+            Catch ex As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch ex As Exception
             End Try
@@ -130,6 +133,14 @@ Module Mod_AllAccounts
 
         If isSQLConFailure Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+            Catch ex As Exception
+            End Try
+            Try
+                SessMgr.CloseConnection()
+            Catch ex As Exception
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbNewLine & vbNewLine & _
                                    "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
@@ -198,12 +209,12 @@ Module Mod_AllAccounts
 
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
 
-        ' When the worker throws, the message is shown and neither ExportComplete nor
-        ' ExportCancelled is called.
+        ' When the worker throws, the message is shown and ExportCancelled is called.
         If e.Error IsNot Nothing Then
 
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
 
         Else
 
@@ -269,6 +280,7 @@ Module Mod_AllAccounts
         End While
 
         ''creating export table columns for user-selected record fields
+        thread_reader.Close()
         thread_command.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
         thread_reader = thread_command.ExecuteReader
 
@@ -287,6 +299,7 @@ Module Mod_AllAccounts
         ''repeat procedure for line item fields if included in export
         If IncludeLineItems = True Then
 
+            thread_reader.Close()
             thread_command.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
             thread_reader = thread_command.ExecuteReader
 
@@ -301,6 +314,7 @@ Module Mod_AllAccounts
             End While
 
             'adding new fields back into db table
+            thread_reader.Close()
             thread_command.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
             thread_reader = thread_command.ExecuteReader
 
@@ -366,6 +380,7 @@ Module Mod_AllAccounts
         Dim qbLIDataROW As DataRow = Nothing
 
         ''creating working dataset columns for user-selected record fields only
+        thread_reader.Close()
         thread_command.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "'"
         thread_reader = thread_command.ExecuteReader
 
@@ -376,6 +391,7 @@ Module Mod_AllAccounts
         ''repeat above step 'FieldNames' db table for user-selected line item fields
         If IncludeLineItems = True Then
 
+            thread_reader.Close()
             thread_command.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
             thread_reader = thread_command.ExecuteReader
 
@@ -411,8 +427,9 @@ Module Mod_AllAccounts
         ResponseList = AccountMsgSetRs.ResponseList
         AccountQueryRs = ResponseList.GetAt(0)
 
-        ' A nonzero status adds no rows. IsSyncCancelled stays False, so the export still finishes
-        ' with the result tables emptied.
+        ' An error status stops the export with its message. Any other nonzero status adds no rows
+        ' and IsSyncCancelled stays False, so the export still finishes with the result tables
+        ' emptied.
         If AccountQueryRs.StatusCode = 0 Then
 
             ' this is the response type
@@ -595,6 +612,8 @@ Module Mod_AllAccounts
 
             End If
 
+        ElseIf AccountQueryRs.StatusSeverity = "Error" Then
+            Throw New Exception(AccountQueryRs.StatusMessage)
         End If
 
         ''insert a progress update for 100% completion and completion message for user
@@ -730,6 +749,7 @@ Module Mod_AllAccounts
             End If
 
             ''removing all fields from result table which are excluded from export
+            thread_reader.Close()
             thread_command.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'"
             thread_reader = thread_command.ExecuteReader
 

@@ -111,6 +111,9 @@ Module Mod_AllEntities
             ' existed, so errors here are ignored.
             Try
                 SessMgr.EndSession()
+            Catch ex2 As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch ex2 As Exception
 
@@ -125,6 +128,13 @@ Module Mod_AllEntities
             Catch ex As Exception
                 conFailMsg = ex.Message.ToString
                 isSQLConFailure = True
+
+                Try
+                    SessMgr.EndSession()
+                    SessMgr.CloseConnection()
+                Catch ex2 As Exception
+
+                End Try
             End Try
         End If
 
@@ -197,13 +207,13 @@ Module Mod_AllEntities
     End Sub
 
     ''' <summary>
-    ''' When OnWork throws, e.Error is set and only the message is shown. Neither ExportComplete nor
-    ''' ExportCancelled is called on that path.
+    ''' When OnWork throws, e.Error is set, the message is shown and ExportCancelled is called.
     ''' </summary>
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
         If e.Error IsNot Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             ' Resources are released before the form is told the outcome, so the form may start
             ' another export straight away.
@@ -264,6 +274,7 @@ Module Mod_AllEntities
                 End If
             End If
         Loop
+        sqlReader.Close()
 
         '################################################################################
         '#### Identify Included Print-Ready Fields Read from the Database ... 
@@ -282,6 +293,7 @@ Module Mod_AllEntities
 
             End If
         Loop
+        sqlReader.Close()
 
         ' Removes the rows from the previous export. After this point, an early exit leaves the
         ' table empty.
@@ -305,6 +317,7 @@ Module Mod_AllEntities
                     End If
                 End If
             Loop
+            sqlReader.Close()
 
             sqlcmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
 
@@ -318,6 +331,7 @@ Module Mod_AllEntities
 
                 End If
             Loop
+            sqlReader.Close()
 
             sqlcmd.CommandText = "DELETE From LineItemResults"
             sqlcmd.ExecuteNonQuery()
@@ -372,6 +386,7 @@ Module Mod_AllEntities
             theDSet.Tables("temp").Columns.Add(sqlReader(0).ToString)
 
         Loop
+        sqlReader.Close()
 
         If IncludeLineItems = True Then
 
@@ -383,6 +398,7 @@ Module Mod_AllEntities
                 theDSet.Tables("tempLI").Columns.Add(sqlReader(0).ToString)
 
             Loop
+            sqlReader.Close()
 
         End If
         '################################################################################
@@ -870,6 +886,8 @@ Module Mod_AllEntities
                     Next i
                 End If
             End If
+        ElseIf resp.StatusSeverity = "Error" Then
+            Throw New Exception(resp.StatusMessage)
         End If
 
         If IsSyncCancelled = False Then

@@ -119,6 +119,9 @@ Module Mod_AllItems
             ' closing it are ignored so that the original message is the one shown.
             Try
                 SessMgr.EndSession()
+            Catch ex2 As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch ex2 As Exception
 
@@ -148,6 +151,13 @@ Module Mod_AllItems
 
         If isSQLConFailure Then
             isInitializing = False
+
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch ex2 As Exception
+
+            End Try
 
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbNewLine & vbNewLine & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
@@ -220,6 +230,7 @@ Module Mod_AllItems
             DisposeBW()
 
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
 
@@ -298,6 +309,7 @@ Module Mod_AllItems
                 End If
             End If
         End While
+        cammReader.Close()
 
         'Populate ExportResults Table with desired columns 
         DBcmd.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
@@ -308,6 +320,7 @@ Module Mod_AllItems
                 DBcmd.ExecuteNonQuery()
             End If
         End While
+        cammReader.Close()
 
         'Also clean out any old entries in rows;
         DBcmd.CommandText = "DELETE From ExportResults"
@@ -329,6 +342,7 @@ Module Mod_AllItems
                     End If
                 End If
             End While
+            cammReader.Close()
 
             'Populate LineItemResults Table with desired columns 
             DBcmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
@@ -339,6 +353,7 @@ Module Mod_AllItems
                     DBcmd.ExecuteNonQuery()
                 End If
             End While
+            cammReader.Close()
 
             'Also clean out any old entries in rows;
             DBcmd.CommandText = "DELETE From LineItemResults"
@@ -383,6 +398,7 @@ Module Mod_AllItems
         While cammReader.Read
             dSet.Tables("temp").Columns.Add(cammReader(0).ToString)
         End While
+        cammReader.Close()
         'Pull onthread qbLIFieldsColl from DB 
         If IncludeLineItems = True Then
             DBcmd.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
@@ -390,6 +406,7 @@ Module Mod_AllItems
             While cammReader.Read
                 dSet.Tables("tempLI").Columns.Add(cammReader(0).ToString)
             End While
+            cammReader.Close()
         End If
 
 
@@ -704,6 +721,8 @@ Module Mod_AllItems
 
                 End If
             End If
+        ElseIf rsltTmp.StatusSeverity = "Error" Then
+            Throw New Exception(rsltTmp.StatusMessage)
         End If
 
         ' On cancel, none of the collected rows are written.
@@ -822,6 +841,7 @@ Module Mod_AllItems
                     DBcmd.ExecuteNonQuery()
                 End If
             End While
+            cammReader.Close()
 
             ' This only updates the status text. The disconnect itself happens in DisposeBW,
             ' called from OnWorkComplete.

@@ -79,6 +79,9 @@ Module Mod_AllTranx
             ' it are ignored.
             Try
                 SessMgr.EndSession()
+            Catch excp As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch excp As Exception
                 ' do nothing on purpose
@@ -107,6 +110,12 @@ Module Mod_AllTranx
 
         If isSQLConFailure Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch excp As Exception
+                ' do nothing on purpose
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbNewLine & vbNewLine & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             'Send back to main form as incomplete
             Start.ExportCancelled()
@@ -157,11 +166,11 @@ Module Mod_AllTranx
 
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
 
-        ' On an error neither ExportComplete nor ExportCancelled is called. The form only gets the
-        ' message box.
+        ' On an error the form gets the message box and is then sent back as incomplete.
         If Not (e.Error Is Nothing) Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             ' IsSyncCancelled is set only inside the worker loop. A run that finishes all records
@@ -214,6 +223,7 @@ Module Mod_AllTranx
             End If
         End While
 
+        rdr.Close()
         cmd.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
         rdr = cmd.ExecuteReader
 
@@ -224,6 +234,7 @@ Module Mod_AllTranx
             End If
         End While
 
+        rdr.Close()
         cmd.CommandText = "DELETE From ExportResults"
         cmd.ExecuteNonQuery()
 
@@ -239,6 +250,7 @@ Module Mod_AllTranx
                 End If
             End While
 
+            rdr.Close()
             cmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
             rdr = cmd.ExecuteReader
 
@@ -249,6 +261,7 @@ Module Mod_AllTranx
                 End If
             End While
 
+            rdr.Close()
             cmd.CommandText = "DELETE From LineItemResults"
             cmd.ExecuteNonQuery()
 
@@ -291,6 +304,7 @@ Module Mod_AllTranx
         While rdr.Read() = True
             rsNew.Tables("temp").Columns.Add(rdr.Item(0).ToString)
         End While
+        rdr.Close()
 
         If IncludeLineItems = True Then
             cmd.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
@@ -299,6 +313,7 @@ Module Mod_AllTranx
             While rdr.Read() = True
                 rsNew.Tables("tempLI").Columns.Add(rdr.Item(0).ToString)
             End While
+            rdr.Close()
 
         End If
 
@@ -318,8 +333,9 @@ Module Mod_AllTranx
         TransactionQueryRs = SessMgr.DoRequests(msgSetRq)
         ResponseList = TransactionQueryRs.ResponseList
         response = ResponseList.GetAt(0)
-        ' Only the first response is read. A non-zero status or a different response type skips
-        ' the loop but still runs the finalize step, so the export reports complete with no rows.
+        ' Only the first response is read. An error status raises an error with the QuickBooks
+        ' status message. Any other non-zero status or a different response type skips the loop but
+        ' still runs the finalize step, so the export reports complete with no rows.
         If response.StatusCode = 0 Then
             respType = response.Type
             If respType.GetValue() = QBFC10.ENResponseType.rtTransactionQueryRs Then
@@ -412,6 +428,8 @@ Module Mod_AllTranx
                 End If
 
             End If
+        ElseIf response.StatusSeverity = "Error" Then
+            Throw New Exception(response.StatusMessage)
         End If
 
 

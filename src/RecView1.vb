@@ -164,6 +164,7 @@ Public Class RecView1
                 Abort = 0
             Catch oEx As Exception
                 Abort = 1
+                MessageBox.Show("The export file could not be written: " & vbCrLf & vbCrLf & oEx.Message, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Finally
                 If Abort = 0 Then
                     Try
@@ -206,6 +207,12 @@ Public Class RecView1
                         ' Excel only reports the file's location.
                         MessageBox.Show("Your export file was successfully saved to the following location: " & vbCrLf & vbCrLf & myFile.ToString, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     End Try
+                Else
+                    Try
+                        If sw IsNot Nothing Then sw.Dispose()
+                    Catch
+                    End Try
+                    If fs IsNot Nothing Then fs.Dispose()
                 End If
             End Try
 

@@ -86,6 +86,9 @@ Module ModBillPymtsCheck
             ' connection closed. Errors here are ignored because either step may not apply.
             Try
                 SessMgr.EndSession()
+            Catch exx As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch exx As Exception
             End Try
@@ -115,6 +118,11 @@ Module ModBillPymtsCheck
 
         If isSQLConFailure Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch exx As Exception
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbCrLf & vbCrLf & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
         End If
@@ -179,6 +187,7 @@ Module ModBillPymtsCheck
         If e.Error IsNot Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             If IsSyncCancelled = False Then
@@ -231,6 +240,7 @@ Module ModBillPymtsCheck
                 End If
             End If
         End While
+        dReader.Close()
 
         ' Add in columns that are in the list
         thread_cmd.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
@@ -241,6 +251,7 @@ Module ModBillPymtsCheck
                 thread_cmd.ExecuteNonQuery()
             End If
         End While
+        dReader.Close()
 
         ' Completely empty the table, since we're going to reinsert everything
         thread_cmd.CommandText = "DELETE From ExportResults"
@@ -259,6 +270,7 @@ Module ModBillPymtsCheck
                     End If
                 End If
             End While
+            dReader.Close()
 
             thread_cmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
             dReader = thread_cmd.ExecuteReader()
@@ -268,6 +280,7 @@ Module ModBillPymtsCheck
                     thread_cmd.ExecuteNonQuery()
                 End If
             End While
+            dReader.Close()
 
             thread_cmd.CommandText = "DELETE From LineItemResults"
             thread_cmd.ExecuteNonQuery()
@@ -371,6 +384,7 @@ Module ModBillPymtsCheck
         While dReader.Read()
             ds_temp.Tables("temp").Columns.Add(dReader(0).ToString)
         End While
+        dReader.Close()
 
         If IncludeLineItems Then
             thread_cmd.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
@@ -378,6 +392,7 @@ Module ModBillPymtsCheck
             While dReader.Read()
                 ds_temp.Tables("tempLI").Columns.Add(dReader(0).ToString)
             End While
+            dReader.Close()
         End If
 
         BillPaymentCheckQBID = Nothing
@@ -423,8 +438,9 @@ Module ModBillPymtsCheck
         Dim percentage As Double
         Dim curText As String
 
-        ' Any non-zero status skips the loop entirely. IsSyncCancelled stays False, so the tables
-        ' are left empty and the run still ends in ExportComplete.
+        ' An error status ends the run with its message. Any other non-zero status skips the loop
+        ' entirely. IsSyncCancelled stays False, so the tables are left empty and the run still ends
+        ' in ExportComplete.
         If responseorig.StatusCode = 0 Then
             responsetype = responseorig.Type
             If responsetype.GetValue() = QBFC10.ENResponseType.rtBillPaymentCheckQueryRs Then
@@ -718,6 +734,8 @@ Module ModBillPymtsCheck
                     Next
                 End If
             End If
+        ElseIf responseorig.StatusSeverity = "Error" Then
+            Throw New Exception(responseorig.StatusMessage)
         End If
 
         '''''''''''''''''''''''''''''''''''''
@@ -835,6 +853,7 @@ Module ModBillPymtsCheck
                     thread_cmd.ExecuteNonQuery()
                 End If
             End While
+            dReader.Close()
 
             worker.ReportProgress(100, "Status: Disconnecting from Quickbooks ...")
         Else

@@ -60,6 +60,9 @@ Module ModDeposits
             ' Best-effort close. The session may never have begun, so errors here are ignored.
             Try
                 SessMgr.EndSession()
+            Catch exx As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch exx As Exception
             End Try
@@ -73,6 +76,14 @@ Module ModDeposits
             Catch ex As Exception
                 conFailMsg = ex.Message.ToString
                 isSQLConFailure = True
+                Try
+                    SessMgr.EndSession()
+                Catch exx As Exception
+                End Try
+                Try
+                    SessMgr.CloseConnection()
+                Catch exx As Exception
+                End Try
             End Try
         End If
         If isQBConFailure = True Then
@@ -129,6 +140,7 @@ Module ModDeposits
         If Not e.Error Is Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             DisposeBW()
             ' OnWork never sets e.Cancel, so the module flag is the only way to tell a cancelled
@@ -180,6 +192,7 @@ Module ModDeposits
         End While
         'Add Columns
         delCmd.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
+        delRdr.Close()
         delRdr = delCmd.ExecuteReader
         While delRdr.Read()
             If Not delRdr(0) Is DBNull.Value Then
@@ -196,6 +209,7 @@ Module ModDeposits
         ' contents.
         If IncludeLineItems = True Then
             delCmd.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'" 'Step One. Find out what is in the columns already.
+            delRdr.Close()
             delRdr = delCmd.ExecuteReader
             While delRdr.Read() 'Delete everything we're not interested in ...
                 If Not delRdr(0) Is DBNull.Value Then
@@ -207,6 +221,7 @@ Module ModDeposits
             End While
 
             delCmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
+            delRdr.Close()
             delRdr = delCmd.ExecuteReader
             While delRdr.Read()
                 If Not delRdr(0) Is DBNull.Value Then
@@ -259,6 +274,7 @@ Module ModDeposits
         Dim dR As DataRow = Nothing
         Dim dr_LI As DataRow = Nothing
         delCmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "'"      'Add to the temp table 
+        delRdr.Close()
         delRdr = delCmd.ExecuteReader
         While delRdr.Read()
             ' Every configured field gets a column, including ones with IsIncluded = 'False'. Step
@@ -268,6 +284,7 @@ Module ModDeposits
 
         If IncludeLineItems = True Then
             delCmd.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"      'Add to the temp table 
+            delRdr.Close()
             delRdr = delCmd.ExecuteReader
             While delRdr.Read()
                 ds.Tables("tempLI").Columns.Add(delRdr(0).ToString)
@@ -303,8 +320,8 @@ Module ModDeposits
 
         QBMsg = SessMgr.DoRequests(MsgSetRq)
         ResponseList = QBMsg.ResponseList
-        ' Only one request is appended, so its response is at index 0. Any non-zero status skips
-        ' the export, leaving the tables empty.
+        ' Only one request is appended, so its response is at index 0. An error status ends the run
+        ' with its message; any other non-zero status skips the export, leaving the tables empty.
         Response = ResponseList.GetAt(0)
         If Response.StatusCode = 0 Then
             ResponseType = Response.Type
@@ -505,6 +522,8 @@ Module ModDeposits
                     Next
                 End If
             End If
+        ElseIf Response.StatusSeverity = "Error" Then
+            Throw New Exception(Response.StatusMessage)
         End If
 
 
@@ -597,6 +616,7 @@ Module ModDeposits
             'STEP TWO: CLEANUP COLUMNS =========================================================================================
             'Remove Unwanted Columns
             delCmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'"
+            delRdr.Close()
             delRdr = delCmd.ExecuteReader
             While delRdr.Read()
                 If Not delRdr(0) Is DBNull.Value Then

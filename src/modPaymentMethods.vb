@@ -70,6 +70,9 @@ Module ModPaymentMethods
             ' error is ignored, so the original message is the one shown.
             Try
                 SessMgr.EndSession()
+            Catch xEx As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch xEx As Exception
 
@@ -95,6 +98,11 @@ Module ModPaymentMethods
 
         If isSQLConFailure Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch xEx As Exception
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbNewLine & vbNewLine & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
         End If
@@ -140,6 +148,7 @@ Module ModPaymentMethods
         If e.Error IsNot Nothing Then
             DisposeBW()
             System.Windows.Forms.MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
             Exit Sub
         Else
             ' Resources are released before Start is told the outcome, so the form never reacts
@@ -201,6 +210,7 @@ Module ModPaymentMethods
             End If
         End While
         CMD_GE.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
+        reader.Close()
         reader = CMD_GE.ExecuteReader
         While reader.Read
             If reader.Item(0) IsNot DBNull.Value Then
@@ -221,6 +231,7 @@ Module ModPaymentMethods
         'Reset LineItemResults Table and Remove InActive Columns'
         If IncludeLineItems = True Then
             CMD_GE.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
+            reader.Close()
             reader = CMD_GE.ExecuteReader
             While reader.Read
                 If reader.Item(0) IsNot DBNull.Value Then
@@ -232,6 +243,7 @@ Module ModPaymentMethods
                 End If
             End While
             CMD_GE.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
+            reader.Close()
             reader = CMD_GE.ExecuteReader
             While reader.Read
                 If reader.Item(0) IsNot DBNull.Value Then
@@ -270,6 +282,7 @@ Module ModPaymentMethods
 
         'Create Columns in Dataset
         CMD_GE.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "'"
+        reader.Close()
         reader = CMD_GE.ExecuteReader
         While reader.Read
             ' temp's columns mirror the columns just added to ExportResults. This includes
@@ -278,6 +291,7 @@ Module ModPaymentMethods
         End While
         If IncludeLineItems = True Then
             CMD_GE.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
+            reader.Close()
             reader = CMD_GE.ExecuteReader
             While reader.Read
                 ds.Tables("tempLI").Columns.Add(reader.Item(0).ToString)
@@ -303,8 +317,8 @@ Module ModPaymentMethods
         responseList = ResponseSet.ResponseList
         ' Only one request is appended to the set, so its response is always at index 0.
         response = responseList.GetAt(0)
-        ' Only a zero status reads records. Any other status inserts nothing, and the run still
-        ' ends as a completed export.
+        ' Only a zero status reads records. An error status ends the run with its message. Any other
+        ' status inserts nothing, and the run still ends as a completed export.
         If response.StatusCode = 0 Then
             responseType = response.Type
             If responseType.GetValue() = ENResponseType.rtPaymentMethodQueryRs Then
@@ -361,6 +375,8 @@ Module ModPaymentMethods
                     Next
                 End If
             End If
+        ElseIf response.StatusSeverity = "Error" Then
+            Throw New Exception(response.StatusMessage)
         End If
 
         If IsSyncCancelled = False Then
@@ -465,6 +481,7 @@ Module ModPaymentMethods
 
             'Remove Inactive Columns from Export
             CMD_GE.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'"
+            reader.Close()
             reader = CMD_GE.ExecuteReader
             While reader.Read
                 If reader.Item(0) IsNot DBNull.Value Then

@@ -87,6 +87,9 @@ Module ModSalesReceipts
             My.Settings.Save()
             Try
                 SessMgr.EndSession()
+            Catch ex_dispose As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch ex_dispose As Exception
             End Try
@@ -112,6 +115,11 @@ Module ModSalesReceipts
 
         If isSQLConFailure Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch ex_dispose As Exception
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." + vbCrLf + vbCrLf + "Details: " + conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
         End If
@@ -162,11 +170,12 @@ Module ModSalesReceipts
     End Sub
 
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
-        ' Errors from OnWork land here. Cleanup runs before the message, and neither
-        ' ExportComplete nor ExportCancelled is called on this path.
+        ' Errors from OnWork land here. Cleanup runs before the message, and ExportCancelled
+        ' then returns the form to its idle state.
         If Not e.Error Is Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString())
+            Start.ExportCancelled()
         Else
 
             DisposeBW()
@@ -218,7 +227,7 @@ Module ModSalesReceipts
         End While
         sqlSchemaCmd = "SELECT FieldName, SQLType From Fields Where FieldType = '" + FieldType + "'"
         sqlCmd.CommandText = sqlSchemaCmd
-        sqlReader = Nothing
+        sqlReader.Close()
         sqlReader = sqlCmd.ExecuteReader
 
         While sqlReader.Read
@@ -240,6 +249,7 @@ Module ModSalesReceipts
 
             sqlSchemaCmd = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
             sqlCmd.CommandText = sqlSchemaCmd
+            sqlReader.Close()
             sqlReader = sqlCmd.ExecuteReader
             While sqlReader.Read
                 If Not sqlReader.Item(0) Is DBNull.Value Then
@@ -254,7 +264,7 @@ Module ModSalesReceipts
             ' matched against the same FieldType value.
             sqlSchemaCmd = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" + FieldType + "'"
             sqlCmd.CommandText = sqlSchemaCmd
-            sqlReader = Nothing
+            sqlReader.Close()
             sqlReader = sqlCmd.ExecuteReader
             While sqlReader.Read
                 If Not sqlReader.Item(0) Is DBNull.Value Then
@@ -372,6 +382,7 @@ Module ModSalesReceipts
 
         sqlSchemaCmd = "SELECT FieldName From Fields Where FieldType = '" + FieldType + "'"
         sqlCmd.CommandText = sqlSchemaCmd
+        sqlReader.Close()
         sqlReader = sqlCmd.ExecuteReader
 
         While sqlReader.Read
@@ -387,6 +398,7 @@ Module ModSalesReceipts
 
             sqlSchemaCmd = "SELECT LineItemField From LineItemFields Where RecordType = '" + FieldType + "'"
             sqlCmd.CommandText = sqlSchemaCmd
+            sqlReader.Close()
             sqlReader = sqlCmd.ExecuteReader
 
             While sqlReader.Read
@@ -473,7 +485,7 @@ Module ModSalesReceipts
         If response.StatusCode = 0 Then
             responseType = response.Type
             ' Only a response of type 1044 is read. Any other type, like a nonzero status code
-            ' above, leaves the freshly emptied tables with no new rows and no message.
+            ' that is not an error, leaves the freshly emptied tables with no new rows and no message.
             If responseType.GetValue = 1044 Then
 
                 Dim progress As Double = 0
@@ -961,6 +973,8 @@ Module ModSalesReceipts
                     Next
                 End If
             End If
+        ElseIf response.StatusSeverity = "Error" Then
+            Throw New Exception(response.StatusMessage)
         End If
 
         ' On cancellation nothing is inserted, but the schema rebuild and DELETE at the top
@@ -1081,6 +1095,7 @@ Module ModSalesReceipts
             ' because the row assignments above write to them unconditionally.
             sqlSchemaCmd = "SELECT FieldName From Fields Where FieldType = '" + FieldType + "' AND IsIncluded = 'False'"
             sqlCmd.CommandText = sqlSchemaCmd
+            sqlReader.Close()
             sqlReader = sqlCmd.ExecuteReader
 
             While sqlReader.Read

@@ -75,6 +75,9 @@ Module ModBills
             ' because the original failure is already recorded in conFailMsg.
             Try
                 SessMgr.EndSession()
+            Catch ex2 As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch ex2 As Exception
             End Try
@@ -100,6 +103,11 @@ Module ModBills
 
         If isSQLConFailure Then
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch ex2 As Exception
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbCrLf & vbCrLf & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
         End If
@@ -157,11 +165,11 @@ Module ModBills
 
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
 
-        ' On error, the form receives neither ExportComplete nor ExportCancelled; only the message
-        ' is shown.
+        ' On error, the message is shown and the form receives ExportCancelled.
         If e.Error IsNot Nothing Then
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
 
             DisposeBW()
@@ -230,6 +238,7 @@ Module ModBills
 
         'Now that the ExportResults table is empty, we can add all of the column fields for only the selected information.
         SQLCMD_GetColumnNames.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
+        SQLDR_GetColumnNames.Close()
         SQLDR_GetColumnNames = SQLCMD_GetColumnNames.ExecuteReader()
 
         While SQLDR_GetColumnNames.Read()
@@ -254,6 +263,7 @@ Module ModBills
 
             'Now the same table purging and adding for lineitems
             SQLCMD_GetColumnNames.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
+            SQLDR_GetColumnNames.Close()
             SQLDR_GetColumnNames = SQLCMD_GetColumnNames.ExecuteReader()
 
             While SQLDR_GetColumnNames.Read()
@@ -273,6 +283,7 @@ Module ModBills
 
             'Now that the LineItemResults table is empty, we can add all of the column fields for only the selected information.
             SQLCMD_GetColumnNames.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
+            SQLDR_GetColumnNames.Close()
             SQLDR_GetColumnNames = SQLCMD_GetColumnNames.ExecuteReader()
 
             While SQLDR_GetColumnNames.Read()
@@ -337,6 +348,7 @@ Module ModBills
         ' The staging table takes every Fields row for this type, including ones marked IsIncluded
         ' 'False'. Those columns are filled and then dropped from ExportResults at the end.
         SQLCMD_GetColumnNames.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "'"
+        SQLDR_GetColumnNames.Close()
         SQLDR_GetColumnNames = SQLCMD_GetColumnNames.ExecuteReader()
 
         While SQLDR_GetColumnNames.Read()
@@ -347,6 +359,7 @@ Module ModBills
         If IncludeLineItems Then
             'If lineitems are to be included in our queries, your "DataSets" must be configured.
             SQLCMD_GetColumnNames.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
+            SQLDR_GetColumnNames.Close()
             SQLDR_GetColumnNames = SQLCMD_GetColumnNames.ExecuteReader()
 
             While SQLDR_GetColumnNames.Read()
@@ -392,8 +405,8 @@ Module ModBills
         ' Only one request is appended to the message set, so its response is always at index 0.
         rs = rsList.GetAt(0)
 
-        ' A nonzero status skips the whole loop, so the export finishes with empty result tables
-        ' rather than an error.
+        ' An error status ends the export with its message. Any other nonzero status skips the whole
+        ' loop, so the export finishes with empty result tables rather than an error.
         If rs.StatusCode = 0 Then
             rsType = rs.Type
             If rsType.GetValue = QBFC10.ENResponseType.rtBillQueryRs Then
@@ -829,6 +842,8 @@ Module ModBills
                     Next 'End of list iterator
                 End If
             End If
+        ElseIf rs.StatusSeverity = "Error" Then
+            Throw New Exception(rs.StatusMessage)
         End If
 
         If Not IsSyncCancelled Then
@@ -965,6 +980,7 @@ Module ModBills
             ' list never has to differ from the staging table. CSTM_ columns are not in Fields, so
             ' they always remain.
             SQLCMD_GetColumnNames.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'"
+            SQLDR_GetColumnNames.Close()
             SQLDR_GetColumnNames = SQLCMD_GetColumnNames.ExecuteReader()
 
             While SQLDR_GetColumnNames.Read()

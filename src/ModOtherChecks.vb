@@ -122,9 +122,12 @@ Module ModOtherChecks
 
             'Cleanly close any connections. '
             Try
-                ' The session may never have begun, so these calls can throw; the empty Catch
-                ' ignores that.
+                ' The session may never have begun, so these calls can throw; the empty Catches
+                ' ignore that.
                 SessMgr.EndSession()
+            Catch ex As Exception
+            End Try
+            Try
                 SessMgr.CloseConnection()
             Catch ex As Exception
             End Try
@@ -164,6 +167,11 @@ Module ModOtherChecks
 
             'Reset the isInitializing Boolean value.'
             isInitializing = False
+            Try
+                SessMgr.EndSession()
+                SessMgr.CloseConnection()
+            Catch ex As Exception
+            End Try
             MessageBox.Show("IxbeBex failed to establish a connection with its backend data file and is unable to proceed with your export. If this issue persists after restarting IxbeBex, please reinstall IxbeBex to restore its data file." & vbNewLine & vbNewLine & "Details: " & conFailMsg, "IxbeBex Info", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Start.ExportCancelled()
 
@@ -237,12 +245,13 @@ Module ModOtherChecks
     End Sub
 
     Private Sub OnWorkComplete(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
-        ' When OnWork throws, cleanup still runs, but neither ExportComplete nor ExportCancelled
-        ' is called on Start.
+        ' When OnWork throws, cleanup still runs, the message is shown and ExportCancelled is
+        ' called on Start.
         If e.Error IsNot Nothing Then
             'Handle possible errors in the background thread here'
             DisposeBW()
             MessageBox.Show(e.Error.Message.ToString)
+            Start.ExportCancelled()
         Else
             'General cleanup here.'
             DisposeBW()
@@ -342,6 +351,7 @@ Module ModOtherChecks
         'Query the database to get a list of field names and datatypes that we need to add to the ExportResults table in the SDF.'
         cmd.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
 
+        dr.Close()
         dr = cmd.ExecuteReader
 
         While dr.Read
@@ -364,6 +374,7 @@ Module ModOtherChecks
             'Get the table structure for Line Items'
             cmd.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
 
+            dr.Close()
             dr = cmd.ExecuteReader
 
             While dr.Read
@@ -378,6 +389,7 @@ Module ModOtherChecks
             'Now retrieve a list of fields that will be returned by the export process for this object's line items.
             cmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
 
+            dr.Close()
             dr = cmd.ExecuteReader
 
             While dr.Read
@@ -467,6 +479,7 @@ Module ModOtherChecks
         ' The DataSet columns come from the Fields rows for FieldType. Every name assigned in the
         ' row block below, QuickbooksID through ToBePrinted, must be among them, or that
         ' assignment throws and the export ends with an error.
+        dr.Close()
         dr = cmd.ExecuteReader
 
         'Grab the returned fields (columns) and create similarly named columns in the header DataTable.
@@ -482,6 +495,7 @@ Module ModOtherChecks
             ' UnitOfMeasure, ItemCost, TotalAmount, Customer, Class and BillableStatus.
             cmd.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
 
+            dr.Close()
             dr = cmd.ExecuteReader
 
             'Grab the returned fields (columns) and create similarly named columns in the line item DataTable.'
@@ -544,8 +558,9 @@ Module ModOtherChecks
         'Retrieve the response information object from Quickbooks
         response = responseList.GetAt(0)
 
-        ' Any non-zero status skips the record loop entirely. The finalize step still runs,
-        ' leaving the result tables empty, and the export completes as if it had succeeded.
+        ' An error status ends the export with its message. Any other non-zero status skips the
+        ' record loop entirely. The finalize step still runs, leaving the result tables empty, and
+        ' the export completes as if it had succeeded.
         If response.StatusCode = 0 Then
 
             'Retrieve the object type we're dealing with.'
@@ -1021,6 +1036,8 @@ Module ModOtherChecks
                 End If
 
             End If
+        ElseIf response.StatusSeverity = "Error" Then
+            Throw New Exception(response.StatusMessage)
         End If
 
         '=============================================================================================='
@@ -1202,6 +1219,7 @@ Module ModOtherChecks
             ' Excluded columns are dropped only after the rows are inserted. That lets every
             ' insert name all DataSet columns. The drop touches only ExportResults columns listed
             ' in Fields; CSTM_ columns and LineItemResults keep all their columns.
+            dr.Close()
             dr = cmd.ExecuteReader
             While dr.Read
                 If Not dr(0) Is DBNull.Value Then

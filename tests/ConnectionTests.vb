@@ -30,6 +30,12 @@ Public Class ConnectionTests
                  Assert.Equal(6, saved.QBImplementation)
                  Assert.Equal(6, saved.QBVersionIndex)
                  Assert.True(settings.BTN_Save.Enabled)
+                 ' A missing name is refused and the window stays open to try again.
+                 settings.TB_ConnName.Text = ""
+                 shown = Answering(Sub() settings.BTN_Save.PerformClick())
+                 Assert.Contains(shown, Function(m) m.Contains("specify a connection name"))
+                 Assert.NotNull(OpenForm("ConSettings"))
+                 settings.TB_ConnName.Text = "Test link"
                  settings.BTN_Save.PerformClick()
                  Assert.True(WaitFor(Function() OpenForm("ConSettings") Is Nothing))
              End Sub)

@@ -243,6 +243,23 @@ Public Class ExportTests
     End Sub
 
     ''' <summary>
+    ''' A date span without transactions is no error: QuickBooks answers that nothing matched, and
+    ''' the export ends with an empty table.
+    ''' </summary>
+    <Fact>
+    Public Sub ADateSpanWithoutTransactionsExportsNoRows()
+        OnUi(Sub()
+                 Dim start = ConnectedStart()
+                 Choose(start, "All Transactions")
+                 start.DTP_Start.Value = #1/1/2020#
+                 start.DTP_End.Value = #12/31/2020#
+                 Assert.Empty(SampleRecords(start, "All Transactions"))
+                 Export(start)
+                 Assert.Equal(0L, CLng(Scalar("SELECT Count(*) FROM ExportResults")))
+             End Sub)
+    End Sub
+
+    ''' <summary>
     ''' A field unticked on the Field Settings tab has no column in ExportResults.
     ''' </summary>
     <Fact>
@@ -309,24 +326,32 @@ Public Class ExportTests
     End Sub
 
     ''' <summary>
-    ''' While an export runs, closing Start is refused and Cancel stops it. The test holds a write
-    ''' lock on the data file from the moment Export enables Cancel, so the worker waits at its
-    ''' first change to ExportResults and cannot finish before Cancel is pressed.
+    ''' A connection to the data file that takes a write lock the moment Export enables Cancel, so
+    ''' the worker waits at its first change to ExportResults.
+    ''' </summary>
+    Private Function LockOnceUnderWay(start As TelvoTra.Start) As System.Data.SqlServerCe.SqlCeConnection
+        Dim lock = DataConnection()
+        Dim locked As Boolean = False
+        AddHandler start.BTN_Cancel.EnabledChanged, Sub()
+                                                        If locked OrElse Not start.BTN_Cancel.Enabled Then Exit Sub
+                                                        locked = True
+                                                        lock.Open()
+                                                        Dim cmd As New System.Data.SqlServerCe.SqlCeCommand With {.Connection = lock, .CommandText = "BEGIN IMMEDIATE"}
+                                                        cmd.ExecuteNonQuery()
+                                                    End Sub
+        Return lock
+    End Function
+
+    ''' <summary>
+    ''' While an export runs, closing Start is refused and Cancel stops it. The lock keeps the worker
+    ''' from finishing before Cancel is pressed.
     ''' </summary>
     <Fact>
     Public Sub AnExportUnderWayKeepsStartOpenAndCancelStopsIt()
         OnUi(Sub()
                  Dim start = ConnectedStart()
                  Choose(start, "Classes")
-                 Dim lock = DataConnection()
-                 Dim locked As Boolean = False
-                 AddHandler start.BTN_Cancel.EnabledChanged, Sub()
-                                                                 If locked OrElse Not start.BTN_Cancel.Enabled Then Exit Sub
-                                                                 locked = True
-                                                                 lock.Open()
-                                                                 Dim cmd As New System.Data.SqlServerCe.SqlCeCommand With {.Connection = lock, .CommandText = "BEGIN IMMEDIATE"}
-                                                                 cmd.ExecuteNonQuery()
-                                                             End Sub
+                 Dim lock = LockOnceUnderWay(start)
                  Try
                      start.BTN_Export.PerformClick()
                      Assert.True(start.isSyncUnderway, "No export under way")
@@ -340,6 +365,31 @@ Public Class ExportTests
                  Dim afterCancel = Answering(Sub() WaitFor(Function() start.LBL_Status.Text = "Status: Export Cancelled ..."))
                  Assert.Equal("Status: Export Cancelled ...", start.LBL_Status.Text)
                  Assert.Empty(afterCancel)
+                 AssertIdle(start)
+                 Assert.Null(OpenForm("RecView1"))
+             End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' An error inside the worker is shown and leaves the window idle: the lock is held until the
+    ''' worker's first change gives up waiting for it.
+    ''' </summary>
+    <Fact>
+    Public Sub AnErrorDuringTheExportIsShownAndLeavesTheWindowIdle()
+        OnUi(Sub()
+                 Dim start = ConnectedStart()
+                 Choose(start, "Classes")
+                 Dim lock = LockOnceUnderWay(start)
+                 Dim shown As List(Of String)
+                 Try
+                     shown = Answering(Sub()
+                                           start.BTN_Export.PerformClick()
+                                           WaitFor(Function() Not start.isSyncUnderway, 60)
+                                       End Sub)
+                 Finally
+                     lock.Dispose()
+                 End Try
+                 Assert.Contains(shown, Function(m) m.Contains("locked"))
                  AssertIdle(start)
                  Assert.Null(OpenForm("RecView1"))
              End Sub)

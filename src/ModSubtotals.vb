@@ -180,29 +180,29 @@ Module ModSubtotals
         Dim SqlTextCmd As New SqlServerCe.SqlCeCommand
         SqlTextCmd.Connection = thread_conn
         SqlTextCmd.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'ExportResults'" 'Drop all existing columns (other than the "RowID" primary key), otherwise we'll have tons of duplicates (instead of deleting and re-creating the table, since there are lots of relations and constraints to deal with)
-        Dim readetcr As SqlServerCe.SqlCeDataReader = SqlTextCmd.ExecuteReader()
-        While readetcr.Read()
-            If readetcr.Item(0) IsNot DBNull.Value Then
+        Dim reader As SqlServerCe.SqlCeDataReader = SqlTextCmd.ExecuteReader()
+        While reader.Read()
+            If reader.Item(0) IsNot DBNull.Value Then
                 ' RowID is kept because it is the primary key; every other column is dropped.
-                If readetcr.Item(0).ToString <> ("RowID") Then
-                    SqlTextCmd.CommandText = "ALTER TABLE ExportResults DROP COLUMN " & readetcr.Item(0).ToString
+                If reader.Item(0).ToString <> ("RowID") Then
+                    SqlTextCmd.CommandText = "ALTER TABLE ExportResults DROP COLUMN " & reader.Item(0).ToString
                     SqlTextCmd.ExecuteNonQuery()
                 End If
             End If
         End While
-        readetcr.Close()
+        reader.Close()
 
         SqlTextCmd.CommandText = "SELECT FieldName, SQLType From Fields Where FieldType = '" & FieldType & "'"
-        readetcr = SqlTextCmd.ExecuteReader()
-        While readetcr.Read()
-            If readetcr.Item(0) IsNot DBNull.Value Then
+        reader = SqlTextCmd.ExecuteReader()
+        While reader.Read()
+            If reader.Item(0) IsNot DBNull.Value Then
                 ' Columns are rebuilt from the saved field settings for this FieldType, after the
                 ' old ones are dropped, so each export matches the current settings.
-                SqlTextCmd.CommandText = "ALTER TABLE ExportResults ADD COLUMN " & readetcr.Item(0).ToString & " " & readetcr.Item(1).ToString
+                SqlTextCmd.CommandText = "ALTER TABLE ExportResults ADD COLUMN " & reader.Item(0).ToString & " " & reader.Item(1).ToString
                 SqlTextCmd.ExecuteNonQuery()
             End If
         End While
-        readetcr.Close()
+        reader.Close()
 
         ' Rows are deleted only after the columns are rebuilt, so the table starts every export
         ' empty.
@@ -211,25 +211,25 @@ Module ModSubtotals
 
         If IncludeLineItems = True Then 'Drop existing columns in LineItemResults
             SqlTextCmd.CommandText = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.Columns where TABLE_NAME = 'LineItemResults'"
-            readetcr = SqlTextCmd.ExecuteReader()
-            While readetcr.Read()
-                If readetcr.Item(0) IsNot DBNull.Value Then
-                    If readetcr.Item(0).ToString <> ("RowID") Then
-                        SqlTextCmd.CommandText = "ALTER TABLE LineItemResults DROP COLUMN " & readetcr.Item(0).ToString
+            reader = SqlTextCmd.ExecuteReader()
+            While reader.Read()
+                If reader.Item(0) IsNot DBNull.Value Then
+                    If reader.Item(0).ToString <> ("RowID") Then
+                        SqlTextCmd.CommandText = "ALTER TABLE LineItemResults DROP COLUMN " & reader.Item(0).ToString
                         SqlTextCmd.ExecuteNonQuery()
                     End If
                 End If
             End While
-            readetcr.Close()
+            reader.Close()
             SqlTextCmd.CommandText = "SELECT LineItemField, SQLType From LineItemFields Where RecordType = '" & FieldType & "'"
-            readetcr = SqlTextCmd.ExecuteReader()
-            While readetcr.Read() 'Add new columns for Line Items
-                If readetcr.Item(0) IsNot DBNull.Value Then
-                    SqlTextCmd.CommandText = "ALTER TABLE LineItemResults ADD COLUMN " & readetcr.Item(0).ToString & " " & readetcr.Item(1).ToString
+            reader = SqlTextCmd.ExecuteReader()
+            While reader.Read() 'Add new columns for Line Items
+                If reader.Item(0) IsNot DBNull.Value Then
+                    SqlTextCmd.CommandText = "ALTER TABLE LineItemResults ADD COLUMN " & reader.Item(0).ToString & " " & reader.Item(1).ToString
                     SqlTextCmd.ExecuteNonQuery()
                 End If
             End While
-            readetcr.Close()
+            reader.Close()
             SqlTextCmd.CommandText = "DELETE From LineItemResults" 'Clear the contents from previous exports
             SqlTextCmd.ExecuteNonQuery()
         End If
@@ -262,18 +262,18 @@ Module ModSubtotals
         Dim myDR As DataRow = Nothing
         Dim myDRLI As DataRow = Nothing
         SqlTextCmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "'"
-        readetcr = SqlTextCmd.ExecuteReader()
-        While (readetcr.Read())
-            ds.Tables("temp").Columns.Add(readetcr.Item(0).ToString)
+        reader = SqlTextCmd.ExecuteReader()
+        While (reader.Read())
+            ds.Tables("temp").Columns.Add(reader.Item(0).ToString)
         End While
-        readetcr.Close()
+        reader.Close()
         If IncludeLineItems = True Then
             SqlTextCmd.CommandText = "SELECT LineItemField From LineItemFields Where RecordType = '" & FieldType & "'"
-            readetcr = SqlTextCmd.ExecuteReader()
-            While (readetcr.Read())
-                ds.Tables("tempLI").Columns.Add(readetcr.Item(0).ToString)
+            reader = SqlTextCmd.ExecuteReader()
+            While (reader.Read())
+                ds.Tables("tempLI").Columns.Add(reader.Item(0).ToString)
             End While
-            readetcr.Close()
+            reader.Close()
         End If
 
         Dim Itm_QBID As String = Nothing : Dim Itm_IsActive As String = Nothing : Dim Itm_TimeCreated As String = Nothing : Dim Itm_TimeModified As String = Nothing : Dim Itm_Name As String = Nothing : Dim Itm_Description As String = Nothing : Dim Itm_Type As String = Nothing
@@ -494,10 +494,10 @@ Module ModSubtotals
             ' Excluded fields are dropped only after insert, because every column from Fields is
             ' filled first; CSTM_ columns are not in Fields and so stay.
             SqlTextCmd.CommandText = "SELECT FieldName From Fields Where FieldType = '" & FieldType & "' AND IsIncluded = 'False'" 'Drop all unwanted columns
-            readetcr = SqlTextCmd.ExecuteReader()
-            While (readetcr.Read())
-                If readetcr.Item(0) IsNot DBNull.Value Then
-                    SqlTextCmd.CommandText = "ALTER TABLE ExportResults DROP COLUMN " & readetcr.Item(0).ToString
+            reader = SqlTextCmd.ExecuteReader()
+            While (reader.Read())
+                If reader.Item(0) IsNot DBNull.Value Then
+                    SqlTextCmd.CommandText = "ALTER TABLE ExportResults DROP COLUMN " & reader.Item(0).ToString
                     SqlTextCmd.ExecuteNonQuery()
                 End If
             End While
@@ -510,8 +510,8 @@ Module ModSubtotals
         End If
 
         SqlTextCmd.Dispose()
-        ' Only the last reader assigned to readetcr is disposed here.
-        readetcr.Dispose()
+        ' Only the last reader assigned is disposed here.
+        reader.Dispose()
         ds.Tables.Clear()
         ds.Dispose()
 

@@ -272,7 +272,7 @@ Module ModClasses
 
         Dim msgSetResponse As Interop.QBFC10.IMsgSetResponse = Nothing
         Dim respList As Interop.QBFC10.IResponseList = Nothing
-        Dim responce As Interop.QBFC10.IResponse = Nothing
+        Dim response As Interop.QBFC10.IResponse = Nothing
         Dim respType As Interop.QBFC10.IResponseType = Nothing
 
         Dim classList As Interop.QBFC10.IClassRetList = Nothing
@@ -331,15 +331,15 @@ Module ModClasses
         msgSetResponse = sessMgr.DoRequests(msgSetRq)
         respList = msgSetResponse.ResponseList
         ' Only one request was appended, so its response is the first in the list.
-        responce = respList.GetAt(0)
+        response = respList.GetAt(0)
 
         ' An error status ends the run with its message. Any other nonzero status skips the loop.
         ' The temp table stays empty, and finalizing still runs and inserts nothing.
-        If responce.StatusCode = 0 Then
-            respType = responce.Type
+        If response.StatusCode = 0 Then
+            respType = response.Type
 
             If respType.GetValue = Interop.QBFC10.ENResponseType.rtClassQueryRs Then
-                classList = responce.Detail
+                classList = response.Detail
                 ' maxRecords is the last index, so an empty list gives -1 and exportCount 0, which
                 ' skips the loop.
                 maxRecords = classList.Count - 1
@@ -443,8 +443,8 @@ Module ModClasses
                 End If
 
             End If
-        ElseIf responce.StatusSeverity = "Error" Then
-            Throw New Exception(responce.StatusMessage)
+        ElseIf response.StatusSeverity = "Error" Then
+            Throw New Exception(response.StatusMessage)
         End If
 
 
@@ -455,7 +455,7 @@ Module ModClasses
             queryRq = Nothing
             msgSetResponse = Nothing
             respList = Nothing
-            responce = Nothing
+            response = Nothing
             respType = Nothing
             classList = Nothing
             clsRetItem = Nothing

@@ -904,19 +904,19 @@ Module ModBills
 
             'After our cleanup, the following code will populate our ExportResults table with the appropriate SQL column names and data values and RETURN our results to our host form.
             Dim connline As String = ""
-            Dim connstodex As New System.Text.StringBuilder
+            Dim columnList As New System.Text.StringBuilder
 
             ' The column list comes from the staging table after the bill loop, so it also
             ' includes any CSTM_ columns added on the fly. For 3 columns A, B, C the command reads
             ' "(A,B,C) VALUES (@p0,@p1,@p2)".
             For Each column As DataColumn In DS.Tables("temp").Columns
-                connstodex.Append(column.ColumnName.ToString & ",")
+                columnList.Append(column.ColumnName.ToString & ",")
             Next
-            connline = connstodex.ToString.TrimEnd(","c)
+            connline = columnList.ToString.TrimEnd(","c)
 
             For Each dr As DataRow In DS.Tables("temp").Rows
                 Dim linetoinsert As String = ""
-                Dim connstocert As New System.Text.StringBuilder
+                Dim paramList As New System.Text.StringBuilder
 
                 Dim paramIndex As Integer = 0
                 ' The same command object is reused for every row, so the previous row's @p names
@@ -925,14 +925,14 @@ Module ModBills
 
                 For Each column As DataColumn In DS.Tables("temp").Columns
                     Dim paramName As String = "@p" & paramIndex.ToString
-                    connstocert.Append(paramName & ",")
+                    paramList.Append(paramName & ",")
                     ' Every value is passed as a string. A DBNull, such as a custom field that an
                     ' earlier bill lacked, becomes "" through ToString.
                     SQLCMD_GetColumnNames.Parameters.AddWithValue(paramName, dr(column.ColumnName).ToString)
                     paramIndex += 1
                 Next
 
-                linetoinsert = connstocert.ToString.TrimEnd(","c)
+                linetoinsert = paramList.ToString.TrimEnd(","c)
                 SQLCMD_GetColumnNames.CommandText = "INSERT INTO ExportResults (" & connline & ") VALUES (" & linetoinsert & ")"
                 SQLCMD_GetColumnNames.ExecuteNonQuery()
 
@@ -945,28 +945,28 @@ Module ModBills
             'Rinse, lather, repeat for lineitems.
             If IncludeLineItems Then
                 Dim connlineLI As String = ""
-                Dim connstodexLI As New System.Text.StringBuilder
+                Dim columnListLI As New System.Text.StringBuilder
 
                 For Each column As DataColumn In DS.Tables("tempLI").Columns
-                    connstodexLI.Append(column.ColumnName.ToString & ",")
+                    columnListLI.Append(column.ColumnName.ToString & ",")
                 Next
-                connlineLI = connstodexLI.ToString.TrimEnd(","c)
+                connlineLI = columnListLI.ToString.TrimEnd(","c)
 
                 For Each dr As DataRow In DS.Tables("tempLI").Rows
                     Dim linetoinsertLI As String = ""
-                    Dim connstocertLI As New System.Text.StringBuilder
+                    Dim paramListLI As New System.Text.StringBuilder
 
                     Dim paramIndexLI As Integer = 0
                     SQLCMD_GetColumnNames.Parameters.Clear()
 
                     For Each column As DataColumn In DS.Tables("tempLI").Columns
                         Dim paramNameLI As String = "@p" & paramIndexLI.ToString
-                        connstocertLI.Append(paramNameLI & ",")
+                        paramListLI.Append(paramNameLI & ",")
                         SQLCMD_GetColumnNames.Parameters.AddWithValue(paramNameLI, dr(column.ColumnName).ToString)
                         paramIndexLI += 1
                     Next
 
-                    linetoinsertLI = connstocertLI.ToString.TrimEnd(","c)
+                    linetoinsertLI = paramListLI.ToString.TrimEnd(","c)
                     SQLCMD_GetColumnNames.CommandText = "INSERT INTO LineItemResults (" & connlineLI & ") VALUES (" & linetoinsertLI & ")"
                     SQLCMD_GetColumnNames.ExecuteNonQuery()
 

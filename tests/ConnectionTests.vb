@@ -1,5 +1,5 @@
 ''' <summary>
-''' J4: Connection Settings, opened from Start's Utilities menu or by an export waiting for a
+''' Connection Settings, opened from Start's Utilities menu or by an export waiting for a
 ''' connection.
 ''' </summary>
 Public Class ConnectionTests

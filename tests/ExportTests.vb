@@ -3,7 +3,7 @@ Imports System.Text.RegularExpressions
 Imports System.Xml.Linq
 
 ''' <summary>
-''' J5 and J6: every table of the target list exported from Start's Export button on the sample
+''' Every table of the target list exported from Start's Export button on the sample
 ''' company file, and the rules the exports rest on.
 ''' </summary>
 Public Class ExportTests
@@ -205,7 +205,7 @@ Public Class ExportTests
     End Function
 
     ''' <summary>
-    ''' The mends of issue 7 that the theory does not show: an Other Check's payee address line 2
+    ''' What the theory does not show: an Other Check's payee address line 2
     ''' lands in PayeeAddress_L2, and an Item Receipts export with one receipt in the span completes.
     ''' </summary>
     <Fact>
@@ -226,7 +226,7 @@ Public Class ExportTests
     End Sub
 
     ''' <summary>
-    ''' Issue 11: a bill with item lines and expense lines gives a line row for each of them.
+    ''' A bill with item lines and expense lines gives a line row for each of them.
     ''' </summary>
     <Fact>
     Public Sub ABillKeepsBothItemAndExpenseLines()

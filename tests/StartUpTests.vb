@@ -1,5 +1,5 @@
 ''' <summary>
-''' J1: start-up and the licence agreement.
+''' Start-up and the licence agreement.
 ''' </summary>
 Public Class StartUpTests
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' J2 and J3: the target list and the Field Settings tab of the Start window.
+''' The target list and the Field Settings tab of the Start window.
 ''' </summary>
 Public Class StartWindowTests
 

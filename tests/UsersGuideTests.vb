@@ -1,5 +1,5 @@
 ''' <summary>
-''' J9: the Users Guide, opened from Start's Help menu.
+''' The Users Guide, opened from Start's Help menu.
 ''' </summary>
 Public Class UsersGuideTests
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' J7, J8, J10 and J11: the record views opened at the end of an export, the slides shown every
+''' The record views opened at the end of an export, the slides shown every
 ''' third export, and Help > About and Other Tools.
 ''' </summary>
 Public Class ViewerTests

@@ -390,7 +390,7 @@ Module ModAccounts
 
             'get the response type
             responseType = response.Type
-            If responseType.GetValue = 1082 Then    'step # 2: get the response type.. confirm that it is a response to an AccountQuery request
+            If responseType.GetValue = ENResponseType.rtAccountQueryRs Then    'step # 2: get the response type.. confirm that it is a response to an AccountQuery request
 
                 queryRetList = response.Detail  'step # 3: extract result list from detail
                 ' counter is the last index, not the count. An empty result gives -1, so the loop

@@ -387,7 +387,7 @@ Module ModBillPymtsCard
         ' empty tables.
         If RetResponse.StatusCode = 0 Then
             Response = RetResponse.Type
-            If Response.GetValue = 1122 Then
+            If Response.GetValue = QBFC10.ENResponseType.rtBillPaymentCreditCardQueryRs Then
                 BPCRetList = RetResponse.Detail
                 ' Count is the last index, not the number of records. For 5 records, Count is 4.
                 Count = BPCRetList.Count - 1

@@ -395,10 +395,11 @@ Module ModCreditMemos
 
         If pRS2.StatusCode = 0 Then
             wrkRS = pRS2.Type
-            ' The list is read only when the response type equals 1037. For any other type, or a
-            ' non-zero status that is not an error, the loop is skipped. The code then goes on to
-            ' the finalizing step with empty tables, which still drops the excluded columns.
-            If wrkRS.GetValue = 1037 Then
+            ' The list is read only when the response type is rtCreditMemoQueryRs. For any other
+            ' type, or a non-zero status that is not an error, the loop is skipped. The code then
+            ' goes on to the finalizing step with empty tables, which still drops the excluded
+            ' columns.
+            If wrkRS.GetValue = ENResponseType.rtCreditMemoQueryRs Then
                 pRSLine = CType(pRS2.Detail, ICreditMemoRetList)
                 ' count holds the last index, not the number of records. Five credit memos give
                 ' count = 4, so the loop runs 0 to 4 and the status reads "1 of 5" through "5 of

@@ -310,7 +310,7 @@ Module ModCustomerMessages
             resp_type = resp.Type
             ' Only a response of this type is read as a customer message list. Any other type
             ' leaves the temporary table empty.
-            If resp_type.GetValue = 1085 Then
+            If resp_type.GetValue = ENResponseType.rtCustomerMsgQueryRs Then
                 CustLst = resp.Detail
                 i = CustLst.Count - 1
                 ' An empty list skips the loop, but the finalizing branch still runs, so

@@ -348,7 +348,7 @@ Module ModDiscountItems
             responseType = response.Type
             ' Only a response of this type is cast to a discount item list; any other type leaves
             ' the table empty.
-            If responseType.GetValue() = 1039 Then
+            If responseType.GetValue() = ENResponseType.rtItemDiscountQueryRs Then
                 ItemRetList = CType(response.Detail, IItemDiscountRetList)
                 maxIndex = ItemRetList.Count - 1
                 ' An empty list skips the loop.

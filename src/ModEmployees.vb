@@ -407,7 +407,7 @@ Module ModEmployees
 
 
             ' Any other response type also skips the loop.
-            If rstype.GetValue() = 1002 Then
+            If rstype.GetValue() = QBFC10.ENResponseType.rtEmployeeQueryRs Then
 
                 EmployeeRetList = Response.Detail
                 ' loopCount holds the last index, so 5 records give 4. An empty list gives -1, and

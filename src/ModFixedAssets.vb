@@ -429,9 +429,9 @@ Module ModFixedAssets
         'Check the Response Item for Errors as well as to make sure the response item is of the correct type
         If responseItem.StatusCode = 0 Then
             responseType = responseItem.Type
-            ' Only this response type is read; any other type, or a non-zero status above, skips
-            ' the loop and the export still finalizes with an empty table and no message.
-            If responseType.GetValue = 1169 Then
+            ' Only this response type is read; any other type, or a non-zero status above that is
+            ' not an error, skips the loop and the export still finalizes with an empty table and no message.
+            If responseType.GetValue = ENResponseType.rtItemFixedAssetQueryRs Then
                 itemFixedAssetRetList = responseItem.Detail
                 ' This holds the last index, not the count: 5 assets give 4, and an empty list
                 ' gives -1, which the check below skips.

@@ -380,9 +380,9 @@ Module ModInventoryAssemblies
         resXML = responseList.GetAt(0)
         If resXML.StatusCode = 0 Then
             responseType = resXML.Type
-            ' Only this response type is processed. Any other type, or a nonzero status code,
-            ' leaves both temp tables empty, so nothing is inserted.
-            If responseType.GetValue = 1124 Then
+            ' Only this response type is processed. Any other type, or a nonzero status code that
+            ' is not an error, leaves both temp tables empty, so nothing is inserted.
+            If responseType.GetValue = ENResponseType.rtItemInventoryAssemblyQueryRs Then
                 InvRetList = resXML.Detail
                 Dim resnum As Integer = InvRetList.Count - 1
                 ' When there are zero records the loop is skipped, and the export finishes with

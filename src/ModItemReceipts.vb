@@ -494,7 +494,7 @@ Module ModItemReceipts
                 rsType = response.Type
 
                 'rsType value should be 1179 if the response is a ItemReceipt return.
-                If rsType.GetValue = 1179 Then
+                If rsType.GetValue = Interop.QBFC10.ENResponseType.rtItemReceiptQueryRs Then
                     'Response value obtained from the Response Interface object is a reference to an Item Receipt return.
                     IRetList = response.Detail
 

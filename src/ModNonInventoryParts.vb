@@ -355,7 +355,7 @@ Module ModNonInventoryParts
         'LOAD RESULT INTO RESPLIST
         If responseNode.StatusCode = 0 Then
             respType = responseNode.Type
-            If (respType.GetValue = 1102) Then
+            If (respType.GetValue = QBFC10.ENResponseType.rtItemNonInventoryQueryRs) Then
                 retList = responseNode.Detail
                 ' numAccts is the last index, not the count. For example, 5 records give numAccts
                 ' = 4.

@@ -323,7 +323,7 @@ Module ModPaymentItems
         ' leaving only the rebuilt, empty tables.
         If response.StatusCode = 0 Then
             responseType = response.Type
-            If responseType.GetValue = 1080 Then
+            If responseType.GetValue = QBFC10.ENResponseType.rtItemPaymentQueryRs Then
                 ItemRetPayList = response.Detail
                 ' Holds the last index, not the count.
                 listCounter = ItemRetPayList.Count - 1

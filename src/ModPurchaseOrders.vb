@@ -424,9 +424,10 @@ Module ModPurchaseOrders
         response = responseList.GetAt(0)
         If response.StatusCode = 0 Then
             responseType = response.Type
-            ' Only a response of type 1041 is read as a purchase order list. Any other type, or a
-            ' non-zero status above, exports nothing and still finishes as a normal completion.
-            If responseType.GetValue = 1041 Then
+            ' Only a response of type rtPurchaseOrderQueryRs is read as a purchase order list. Any
+            ' other type, or a non-zero status above that is not an error, exports nothing and still
+            ' finishes as a normal completion.
+            If responseType.GetValue = ENResponseType.rtPurchaseOrderQueryRs Then
                 purchaseOrderRetList = response.Detail
                 ' This holds the last index, not the count. With 5 orders it is 4 and r runs 0 to
                 ' 4.

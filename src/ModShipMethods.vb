@@ -318,7 +318,7 @@ Module ModShipMethods
 
         'lets see response type is as scheduled
         responseType = response.Type
-        If responseType.GetValue <> 1036 Then
+        If responseType.GetValue <> ENResponseType.rtShipMethodQueryRs Then
             GoTo temptableloadend
         End If
 

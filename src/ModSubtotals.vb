@@ -290,9 +290,9 @@ Module ModSubtotals
         ' nothing is finalized and the error is shown.
         If gResponse.StatusCode = 0 Then
             gRespType = gResponse.Type           'Check if custom data was retrieved
-            ' Only a response of type 1092 is read; any other type leaves the result tables empty
-            ' and the export still finishes as complete.
-            If gRespType.GetValue = 1092 Then
+            ' Only a response of type rtItemSubtotalQueryRs is read; any other type leaves the
+            ' result tables empty and the export still finishes as complete.
+            If gRespType.GetValue = QBFC10.ENResponseType.rtItemSubtotalQueryRs Then
                 gRetList = gResponse.Detail
                 gRetCount = gRetList.Count() - 1
                 ' An empty list adds no rows and the run goes on to finalize with nothing to

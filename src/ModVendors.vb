@@ -384,7 +384,7 @@ Module ModVendors
         ' reshaped, and the run ends as complete.
         If response.StatusCode = 0 Then
             responsetype = response.Type
-            If responsetype.GetValue = 1110 Then
+            If responsetype.GetValue = ENResponseType.rtVendorQueryRs Then
                 VendorRetList = response.Detail
                 responseCount2 = VendorRetList.Count - 1
                 If responseCount2 + 1 > 0 Then

@@ -433,7 +433,7 @@ Module Mod_AllItems
         If rsltTmp.StatusCode = 0 Then
             rsltResp = rsltTmp.Type
             ' The Detail is only treated as an item list when the response type equals this value.
-            If rsltResp.GetValue = 1023 Then
+            If rsltResp.GetValue = QBFC10.ENResponseType.rtItemQueryRs Then
                 itmRsltList = rsltTmp.Detail
                 ' ret is the last index, not the count. For example, 250 items give ret = 249, and
                 ' a count of 0 gives ret = -1, which skips the loop.

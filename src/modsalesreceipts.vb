@@ -484,9 +484,10 @@ Module ModSalesReceipts
 
         If response.StatusCode = 0 Then
             responseType = response.Type
-            ' Only a response of type 1044 is read. Any other type, like a nonzero status code
-            ' that is not an error, leaves the freshly emptied tables with no new rows and no message.
-            If responseType.GetValue = 1044 Then
+            ' Only a response of type rtSalesReceiptQueryRs is read. Any other type, like a nonzero
+            ' status code that is not an error, leaves the freshly emptied tables with no new rows
+            ' and no message.
+            If responseType.GetValue = Interop.QBFC10.ENResponseType.rtSalesReceiptQueryRs Then
 
                 Dim progress As Double = 0
                 Dim statusString As String = ""

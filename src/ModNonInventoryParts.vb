@@ -287,7 +287,7 @@ Module ModNonInventoryParts
         Dim arrCount As Integer
 
         'SET ERROR BEHAVIOR
-        msgSetRq.Attributes.OnError = CType(1, QBFC10.ENRqOnError)
+        msgSetRq.Attributes.OnError = QBFC10.ENRqOnError.roeContinue
 
         'BUILD QUERY STRING
         queryRq = msgSetRq.AppendItemNonInventoryQueryRq

@@ -325,7 +325,7 @@ Module ModPymtTermsDATE
         Dim curRecord As Integer = 0
         Dim recCount As Integer = 0
 
-        msgSetRq.Attributes.OnError = 1 'continue processing even if an error occurs 
+        msgSetRq.Attributes.OnError = ENRqOnError.roeContinue 'continue processing even if an error occurs 
 
         termsQuery = msgSetRq.AppendTermsQueryRq
 
